@@ -639,13 +639,13 @@ Partial Public Class Form1
         Dim utf8 As New UTF8Encoding()
         Dim postBytes As Byte() = utf8.GetBytes(data)
         request.ContentLength = postBytes.Length
-        Dim requestStream As IO.Stream = request.GetRequestStream()
+        Dim requestStream As System.IO.Stream = request.GetRequestStream()
         '发送请求
         requestStream.Write(postBytes, 0, postBytes.Length)
         requestStream.Close()
 
         '读取服务器返回信息
-        Dim responseReader As IO.StreamReader = New IO.StreamReader(request.GetResponse().GetResponseStream())
+        Dim responseReader As System.IO.StreamReader = New System.IO.StreamReader(request.GetResponse().GetResponseStream())
         Dim responseData As String = responseReader.ReadToEnd()
         Return responseData
     End Function
@@ -660,13 +660,13 @@ Partial Public Class Form1
         Dim utf8 As New UTF8Encoding()
         Dim postBytes As Byte() = utf8.GetBytes(data)
         request.ContentLength = postBytes.Length
-        Dim requestStream As IO.Stream = request.GetRequestStream()
+        Dim requestStream As System.IO.Stream = request.GetRequestStream()
         '发送请求
         requestStream.Write(postBytes, 0, postBytes.Length)
         requestStream.Close()
 
         '读取服务器返回信息
-        Dim responseReader As IO.StreamReader = New IO.StreamReader(request.GetResponse().GetResponseStream())
+        Dim responseReader As System.IO.StreamReader = New System.IO.StreamReader(request.GetResponse().GetResponseStream())
         Dim responseData As String = responseReader.ReadToEnd()
         Return responseData
     End Function

@@ -26,7 +26,7 @@ Partial Public Class Form1
     ''' This is a list of tuples rather than a dictionary. Insertion order is kept, a key may appear
     ''' more than once, and finding a key means a linear scan.
     ''' </summary>
-    Public SendNodeDic As List(Of (String, SendNode))
+    Public SendNodeDic As List(Of (Alias_ As String, SendNode As SendNode))
     ''' <summary>
     ''' A Thread object can be started only once. Starting it again throws ThreadStateException, so
     ''' each run needs a new Thread.

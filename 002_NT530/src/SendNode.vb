@@ -11,6 +11,14 @@ Public Class SendNode
         Send = 1
         Timeout = 2
     End Enum
+    ''' <summary>
+    ''' The SendStatus values that SendNode and the calibration run set: never sent, sent, given up.
+    ''' </summary>
+    Public Enum SendStateEnumeration
+        空 = 0
+        完成 = 1
+        发送失败 = 2
+    End Enum
     Public Enum RecvStatusEnum
         None = 0
         Recv = 1
