@@ -86,6 +86,15 @@ Public NotInheritable Class Ui
         Return Run(Function() m.Invoke(f, args))
     End Function
 
+    ''' <summary>
+    ''' A press of a button or tool-strip button, raising its Click as the user's press does, also
+    ''' while the control sits in the hidden advanced view.
+    ''' </summary>
+    Public Shared Sub Press(control As Object)
+        Dim onClick = control.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(EventArgs)}, Nothing)
+        Run(Sub() onClick.Invoke(control, {EventArgs.Empty}))
+    End Sub
+
     ''' <summary>A user's left click on a grid cell, at a point the grid maps to that cell.</summary>
     Public Shared Sub ClickCell(grid As FlexCell.Grid, row As Integer, col As Integer)
         Dim hitTest = GetType(FlexCell.Grid).GetMethod("HitTest", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -106,11 +115,43 @@ Public NotInheritable Class Ui
 
     Public Shared ReadOnly Property RepoRoot As String
         Get
-            Dim d = Path.GetDirectoryName(GetType(Ui).Assembly.Location)
+            Dim d = AppDomain.CurrentDomain.BaseDirectory
             Do Until File.Exists(Path.Combine(d, "stubs", "device", "device.py"))
                 d = Path.GetDirectoryName(d)
             Loop
             Return d
         End Get
     End Property
+End Class
+
+''' <summary>
+''' The device stand-in on a link of its own, started for a test and stopped after it; extra
+''' arguments go to the simulator (for example "--offset 600").
+''' </summary>
+Public NotInheritable Class Device
+    Implements IDisposable
+
+    Public ReadOnly Port As String = "/dev/ttyVtest" & Process.GetCurrentProcess().Id
+    Private ReadOnly _process As Process
+
+    Public Sub New(Optional args As String = "")
+        Dim script = Path.Combine(Ui.RepoRoot, "stubs", "device", "device.py")
+        _process = Process.Start(New ProcessStartInfo("python3", $"""{script}"" --link {Port} {args}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        _process.BeginErrorReadLine()
+        _process.StandardOutput.ReadLine()
+    End Sub
+
+    ''' <summary>Chooses this port in Form1 and opens it with Button19, as a user does.</summary>
+    Public Sub OpenIn(f As Form1)
+        Ui.Run(Sub()
+                   f.ComboBox8.Text = Port
+                   f.Button19.PerformClick()
+               End Sub)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _process.Kill()
+        _process.WaitForExit()
+    End Sub
 End Class
