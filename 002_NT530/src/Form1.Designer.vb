@@ -159,6 +159,7 @@ Partial Class Form1
         'SplitContainer1
         '
         Me.SplitContainer1.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.SplitContainer1.Size = New System.Drawing.Size(1340, 820)
         Me.SplitContainer1.Orientation = System.Windows.Forms.Orientation.Horizontal
         Me.SplitContainer1.FixedPanel = System.Windows.Forms.FixedPanel.Panel1
         Me.SplitContainer1.SplitterDistance = 118
@@ -394,7 +395,8 @@ Partial Class Form1
         'SplitContainer2
         '
         Me.SplitContainer2.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.SplitContainer2.SplitterDistance = 900
+        Me.SplitContainer2.Size = New System.Drawing.Size(1340, 698)
+        Me.SplitContainer2.SplitterDistance = 1000
         Me.SplitContainer2.Name = "SplitContainer2"
         Me.SplitContainer2.Panel1.Controls.Add(Me.TabControl1)
         Me.SplitContainer2.Panel2.Controls.Add(Me.SplitContainer3)
@@ -439,13 +441,15 @@ Partial Class Form1
         'SplitContainer4
         '
         Me.SplitContainer4.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.SplitContainer4.SplitterDistance = 380
+        Me.SplitContainer4.Size = New System.Drawing.Size(992, 647)
+        Me.SplitContainer4.SplitterDistance = 420
         Me.SplitContainer4.Name = "SplitContainer4"
         Me.SplitContainer4.Panel1.Controls.Add(Me.ProcessTable)
         Me.SplitContainer4.Panel2.Controls.Add(Me.Grid_table)
         '
         'ToolStrip1
         '
+        Me.ToolStrip1.Font = New System.Drawing.Font("Microsoft YaHei", 9.0!)
         Me.ToolStrip1.Name = "ToolStrip1"
         Me.ToolStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ToolStripButton3, Me.ToolStripSeparator1, Me.ToolStripLabel3, Me.ToolStripTextBox1, Me.ToolStripSeparator2, Me.ToolStripButton5, Me.ToolStripButton6, Me.ToolStripButton4, Me.ToolStripSeparator3, Me.ToolStripLabel1, Me.T_CommandAlias, Me.ToolStripLabel2, Me.ToolStripTextBox2, Me.ToolStripButton1, Me.ToolStripComboBox1, Me.ToolStripSeparator4, Me.ToolStripButton2})
         '
@@ -465,7 +469,7 @@ Partial Class Form1
         '
         'ToolStripTextBox1
         '
-        Me.ToolStripTextBox1.Size = New System.Drawing.Size(40, 25)
+        Me.ToolStripTextBox1.TextBox.MinimumSize = New System.Drawing.Size(40, 0)
         Me.ToolStripTextBox1.Text = "2"
         Me.ToolStripTextBox1.Name = "ToolStripTextBox1"
         '
@@ -499,7 +503,7 @@ Partial Class Form1
         '
         'T_CommandAlias
         '
-        Me.T_CommandAlias.Size = New System.Drawing.Size(100, 25)
+        Me.T_CommandAlias.TextBox.MinimumSize = New System.Drawing.Size(80, 0)
         Me.T_CommandAlias.Name = "T_CommandAlias"
         '
         'ToolStripLabel2
@@ -509,7 +513,7 @@ Partial Class Form1
         '
         'ToolStripTextBox2
         '
-        Me.ToolStripTextBox2.Size = New System.Drawing.Size(200, 25)
+        Me.ToolStripTextBox2.TextBox.MinimumSize = New System.Drawing.Size(160, 0)
         Me.ToolStripTextBox2.Name = "ToolStripTextBox2"
         '
         'ToolStripButton1
@@ -976,9 +980,10 @@ Partial Class Form1
         'SplitContainer3
         '
         Me.SplitContainer3.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.SplitContainer3.Size = New System.Drawing.Size(336, 698)
         Me.SplitContainer3.Orientation = System.Windows.Forms.Orientation.Horizontal
         Me.SplitContainer3.FixedPanel = System.Windows.Forms.FixedPanel.Panel2
-        Me.SplitContainer3.SplitterDistance = 600
+        Me.SplitContainer3.SplitterDistance = 660
         Me.SplitContainer3.Name = "SplitContainer3"
         Me.SplitContainer3.Panel1.Controls.Add(Me.RichTextBox1)
         Me.SplitContainer3.Panel2.Controls.Add(Me.Button24)
