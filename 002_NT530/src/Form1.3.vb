@@ -313,10 +313,11 @@ Partial Public Class Form1
                     Dim sn As Integer
 
                     ' The slot comes from TextBox10, not from the record's own sn byte, and the
-                    ' text must parse as an integer. An existing slot is overwritten and grid row
-                    ' sn + 1 is redrawn. Otherwise the record is appended at index Count, which
-                    ' equals sn only when slots arrive in order.
-                    sn = CInt(TextBox10.Text)
+                    ' text must parse as an integer. Records count from 1, slots from 0. An
+                    ' existing slot is overwritten and its grid row sn + 1 is redrawn. Otherwise
+                    ' the record is appended at index Count, which equals sn only when slots
+                    ' arrive in order.
+                    sn = CInt(TextBox10.Text) - 1
                     Console.WriteLine(String.Format("Log sn:{0} - {1}", sn, Log_Data.Count))
                     If Log_Data.Count > sn Then
                         Log_Data(sn) = Log_Data_Lists

@@ -131,7 +131,8 @@ End Class
 Public NotInheritable Class Device
     Implements IDisposable
 
-    Public ReadOnly Port As String = "/dev/ttyVtest" & Process.GetCurrentProcess().Id
+    ''' <summary>A name the port list shows (tty, a known kind, digits), so a test can pick it there.</summary>
+    Public ReadOnly Port As String = "/dev/ttyV" & (90000 + Process.GetCurrentProcess().Id)
     Private ReadOnly _process As Process
 
     Public Sub New(Optional args As String = "")
@@ -153,5 +154,6 @@ Public NotInheritable Class Device
     Public Sub Dispose() Implements IDisposable.Dispose
         _process.Kill()
         _process.WaitForExit()
+        File.Delete(Port) ' killed, the stand-in leaves its link behind, which the port list would show
     End Sub
 End Class
