@@ -10,7 +10,6 @@ using Newtonsoft.Json;
 using System.Text;
 using System.Data.SqlClient;
 using FlexCell;
-using IniHelper;
 using System.Security.Cryptography;
 using System.Data;
 using System.Data.Common;
@@ -150,10 +149,10 @@ namespace NT318校时工具
                 if (tupleNode.Item1.Equals("延时")) continue;
 
                 // This step is read before the SendStatus check, so its reply is used whatever its
-                // send state. The cast requires RecvDatadic to hold a Program.ResponseData.
+                // send state. The cast requires RecvDatadic to hold the Program that the key fetch stored.
                 if (tupleNode.Item1.Equals("获取服务器key"))
                 {
-                    Program.ResponseData responseData = (Program.ResponseData)tupleNode.Item2.RecvDatadic;
+                    Program responseData = (Program)tupleNode.Item2.RecvDatadic;
                     dic.Add("服务器key", responseData.Response.SecretKey);
                     dic.Add("服务器ClientId", Convert.ToString(responseData.Response.ClientId));
                     continue;
