@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # bash run.sh hosts         names in /etc/hosts, MariaDB on 127.0.0.1:3307, IoT API stand-in on :8086
-# bash run.sh test          the above, an X display, then dotnet test 002_NT530/tests
+# bash run.sh test          the above, an X display, then dotnet test 002_NT530/tests and 001_NT318/tests
 # bash run.sh nt530 [args]  the above, builds NT530 and runs it against the device stand-in
+# bash run.sh nt318 [args]  the same for NT318, with the device's NT318 reply layout
 # Run as root. Background services log to /tmp/nt-*.log; MariaDB keeps its data in
 # $NT_DB_DIR (default /tmp/nt-mariadb), the API its devices in /tmp/nt-api-devices.json.
 set -euo pipefail
@@ -58,24 +59,27 @@ display() {
   fi
 }
 
-nt530() {
-  dotnet build 002_NT530/src/NT530.vbproj
-  local exe=002_NT530/src/bin/Debug/net48/NT530.exe
-  [ -f "$exe" ] || exe=$(ls 002_NT530/src/bin/Debug/*/*.exe | head -n1)
-  local work=${NT530_WORK:-$HOME/nt530-work}
-  mkdir -p "$work/C:/NT2406_Tool/Log"
-  python3 stubs/device/device.py --layout nt530 "$@" >/tmp/nt-device.log 2>&1 &
+# start_tool NAME PROJECT FOLDER [device args]: builds the tool, starts the device stand-in with
+# the tool's reply layout, and runs the tool in ~/NAME-work, which holds FOLDER/Log.
+start_tool() {
+  local name=$1 project=$2 folder=$3; shift 3
+  dotnet build "$project"
+  local exe
+  exe=$(ls "$(dirname "$project")"/bin/Debug/net48/*.exe | head -n1)
+  local work=${NT_WORK:-$HOME/$name-work}
+  mkdir -p "$work/C:/$folder/Log"
+  python3 stubs/device/device.py --layout "$name" "$@" >/tmp/nt-device.log 2>&1 &
   DEV_PID=$!
   trap 'kill "$DEV_PID" 2>/dev/null || true' EXIT
   wait_for grep -q '/dev/' /tmp/nt-device.log || cat /tmp/nt-device.log
   local port  # the linked name (e.g. /dev/ttyV0) rather than the raw /dev/pts/N
   port=$(grep -o '/dev/[^ ,;:"]*' /tmp/nt-device.log | sort -u | grep -v '^/dev/pts/' | head -n1 || true)
-  echo "Device stand-in is on ${port:-?}: choose that port in NT530's serial-port drop-down." \
+  echo "Device stand-in is on ${port:-?}: choose that port in the serial-port drop-down." \
        "(device log: /tmp/nt-device.log)"
   cd "$work"
   # File.Exists takes a relative path as written (MONO_IOMAP maps only the other File calls), so
-  # once the saved process table exists the form's own "C:\NT2406_Tool\..." name links to it.
-  [ ! -e C:/NT2406_Tool/CommandSetDic.flx ] || ln -sfn C:/NT2406_Tool/CommandSetDic.flx 'C:\NT2406_Tool\CommandSetDic.flx'
+  # once the saved process table exists the form's own "C:\...\CommandSetDic.flx" name links to it.
+  [ ! -e "C:/$folder/CommandSetDic.flx" ] || ln -sfn "C:/$folder/CommandSetDic.flx" "C:\\$folder\\CommandSetDic.flx"
   local status=0
   MONO_IOMAP=all mono "$ROOT/$exe" || status=$?
   exit $status
@@ -85,7 +89,8 @@ nt530() {
 export TZ=${TZ:-Asia/Shanghai}
 case "${1:-}" in
   hosts) hosts ;;
-  test)  hosts; display; export MONO_IOMAP=all; exec dotnet test 002_NT530/tests ;;
-  nt530) shift; hosts; display; nt530 "$@" ;;
-  *) echo "usage: bash run.sh hosts | test | nt530 [device args...]" >&2; exit 2 ;;
+  test)  hosts; display; export MONO_IOMAP=all; dotnet test 002_NT530/tests; exec dotnet test 001_NT318/tests ;;
+  nt530) shift; hosts; display; start_tool nt530 002_NT530/src/NT530.vbproj NT2406_Tool "$@" ;;
+  nt318) shift; hosts; display; start_tool nt318 001_NT318/src/NT318.csproj NT318_Tool "$@" ;;
+  *) echo "usage: bash run.sh hosts | test | nt530 [device args...] | nt318 [device args...]" >&2; exit 2 ;;
 esac
