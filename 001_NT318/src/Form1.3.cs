@@ -244,8 +244,8 @@ namespace NT318校时工具
 
         /// <summary>
         /// Logs the bytes received, then hands an AE frame to the run's nodes during a run, or a
-        /// 03 01 log record to the log grid outside one. The parsers get the whole 255-byte buffer,
-        /// so their fixed indexes such as 61 stay in range even for short replies.
+        /// 03 01 log record to the log grid outside one. The run's parser gets the whole 255-byte
+        /// buffer, so its fixed indexes such as 61 stay in range even for short replies.
         /// </summary>
         private void ReceiveFrame(int length)
         {
