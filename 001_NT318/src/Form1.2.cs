@@ -46,7 +46,9 @@ namespace NT318校时工具
 
             var response = request.GetResponse();
             StreamReader reader = new StreamReader(response.GetResponseStream());
-            return reader.ReadToEnd();
+            string responseData = reader.ReadToEnd();
+            response.Close();
+            return responseData;
         }
 
         // POST请求

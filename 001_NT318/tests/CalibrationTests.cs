@@ -4,6 +4,7 @@ using System.Data;
 using System.Drawing;
 using System.IO;
 using System.Linq;
+using System.Threading.Tasks;
 using MySql.Data.MySqlClient;
 using NT318校时工具;
 using Xunit;
@@ -128,6 +129,16 @@ namespace NT318.Tests
             {
                 Ui.Close(f);
             }
+        }
+
+        /// <summary>获取服务器key three times in one session: each fetch gets its reply.</summary>
+        [Fact]
+        public void KeyFetch_ThreeInARow_EachAnswered()
+        {
+            var uuid = Guid.NewGuid().ToString("N").ToUpper();
+            var fetches = Task.Run(() => Enumerable.Range(1, 3).Select(i => Form1.API_AllocationBarCode(uuid, 318, 1).Response.ClientId).ToArray());
+            Assert.True(fetches.Wait(20000));
+            Assert.Single(fetches.Result.Distinct());
         }
 
         [Fact]

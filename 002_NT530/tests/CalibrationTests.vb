@@ -127,6 +127,15 @@ Public Class CalibrationTests
         End Try
     End Sub
 
+    ''' <summary>获取服务器key three times in one session: each fetch gets its reply.</summary>
+    <Fact>
+    Public Sub KeyFetch_ThreeInARow_EachAnswered()
+        Dim uuid = Guid.NewGuid().ToString("N").ToUpper()
+        Dim fetches = Task.Run(Function() Enumerable.Range(1, 3).Select(Function(i) Form1.API_AllocationBarCode(uuid, 530, 1).Response.ClientId).ToArray())
+        Assert.True(fetches.Wait(20000))
+        Assert.Single(fetches.Result.Distinct())
+    End Sub
+
     ''' <summary>A device whose clock is behind and not set, and one that never answers a command.</summary>
     <Theory>
     <InlineData("--offset -600", "读取参数", "失败：设备RTC时钟故障")>
