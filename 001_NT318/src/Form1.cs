@@ -501,6 +501,8 @@ namespace NT318校时工具
                 Interaction.MsgBox("请输入命令");
                 return;
             }
+            if (!TextBox2check)
+                return;
             String pname = this.T_CommandAlias.Text.Trim();
             String pcommand = this.ToolStripTextBox2.Text.Trim();
             // An existing alias is replaced only after the user confirms with Yes. A No answer

@@ -15,9 +15,14 @@ namespace NT318.Tests
             {
                 Ui.Run(() =>
                 {
+                    f.T_CommandAlias.Text = " 读取软件版本号 ";
                     f.ToolStripTextBox2.Text = "AE 08 5A 0Z";
                     Assert.Equal((Color.Red, false), (f.ToolStripTextBox2.ForeColor, f.TextBox2check));
-                    f.T_CommandAlias.Text = " 读取软件版本号 ";
+                });
+                Ui.Press(f.ToolStripButton1);   // red text is not added
+                Assert.False(f.CommandSetDic.ContainsKey("读取软件版本号"));
+                Ui.Run(() =>
+                {
                     f.ToolStripTextBox2.Text = "ae 08 5a 02 03 00 00 ea";
                     Assert.Equal((Color.Black, true), (f.ToolStripTextBox2.ForeColor, f.TextBox2check));
                 });

@@ -365,6 +365,7 @@ Partial Public Class Form1
             MsgBox("请输入命令")
             Exit Sub
         End If
+        If Not TextBox2check Then Exit Sub
         Dim key_ = T_CommandAlias.Text.Trim()
         Dim value_ = ToolStripTextBox2.Text.Trim()
 

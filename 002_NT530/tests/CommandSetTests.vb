@@ -15,9 +15,13 @@ Public Class CommandSetTests
         Dim f = StartWithTable()
         Try
             Ui.Run(Sub()
+                       f.T_CommandAlias.Text = "读取软件版本号"
                        f.ToolStripTextBox2.Text = "AE 08 5B 0Z"
                        Assert.Equal(Color.Red, f.ToolStripTextBox2.ForeColor)
-                       f.T_CommandAlias.Text = "读取软件版本号"
+                   End Sub)
+            Ui.Press(f.ToolStripButton1)   ' red text is not added
+            Assert.False(f.CommandSetDic.ContainsKey("读取软件版本号"))
+            Ui.Run(Sub()
                        f.ToolStripTextBox2.Text = "ae 08 5b 02 03 00 00 ea"
                        Assert.Equal(Color.Black, f.ToolStripTextBox2.ForeColor)
                    End Sub)
