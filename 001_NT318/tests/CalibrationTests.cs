@@ -83,7 +83,7 @@ namespace NT318.Tests
         public void B7_Run_OfTheCheckedRows_EndsInAGreenRowInGridSqliteAndMariaDb()
         {
             var uuid = Guid.NewGuid().ToString("N").Substring(0, 24).ToUpper();
-            string[] run = { "读取软件版本号", "获取服务器key", "读取设备key", "设置设备key", "读取设备key", "设置RTC时间", "延时", "读取实时值", "读取参数", "读取RTC时间" };
+            string[] run = { "读取软件版本号", "开启上报", "获取服务器key", "读取设备key", "设置设备key", "读取设备key", "设置RTC时间", "延时", "读取实时值", "关闭上报", "读取参数", "读取RTC时间" };
             var f = Ui.StartForm();
             try
             {
@@ -275,7 +275,7 @@ namespace NT318.Tests
                     });
                     parse(write);   // the command's own echo is not its answer
                     Assert.Equal(0, f.SendNodeDic[0].Item2.RecvStatus);
-                    parse(Frame(1, 8, 0, 0));
+                    parse(Frame(1, 8, 0));
                     parse(ParamsReply(production));
                     Assert.Equal((1, 1, failed, !failed), (f.SendNodeDic[0].Item2.RecvStatus, f.SendNodeDic[1].Item2.RecvStatus, f.IsSetTime, f.IsRuningTest));
                 }

@@ -79,17 +79,17 @@ namespace NT318.Tests
                 // NT318's settings reply: status, 26 fields and the production time make 63 bytes.
                 Assert.True(DoAndWait(f, () => f.Button1.PerformClick(), Reply("3F .. 02 02 00 ")));
                 Assert.Matches(Sent("08 5B 02 02 00 00 EA"), Txt(f));
-                Assert.True(DoAndWait(f, () => f.CheckBox3.Checked = true, Reply("08 .. 01 06 00 00 EA")));
+                Assert.True(DoAndWait(f, () => f.CheckBox3.Checked = true, Reply("07 .. 01 06 00 EA")));
                 Assert.Matches(Sent("08 .. 01 06 FF 00 EA"), Txt(f));
-                Assert.True(DoAndWait(f, () => f.CheckBox4.Checked = true, Reply("08 .. 01 05 00 00 EA")));
+                Assert.True(DoAndWait(f, () => f.CheckBox4.Checked = true, Reply("07 .. 01 05 00 EA")));
                 Assert.Matches(Sent("08 .. 01 05 01 00 EA"), Txt(f));
-                Assert.True(DoAndWait(f, () => f.Button7.PerformClick(), Reply("08 .. 01 07 00 00 EA")));
+                Assert.True(DoAndWait(f, () => f.Button7.PerformClick(), Reply("07 .. 01 07 00 EA")));
                 Assert.Matches(Sent("08 .. 01 07 01 00 EA"), Txt(f));
 
                 Assert.True(DoAndWait(f, () => f.Button2.PerformClick(), "Com-RX:[^\n]*: F0 F0 F0 F0 "));
                 Assert.Matches(Sent("08 59 01 04 01 00 EA"), Txt(f));
                 Assert.Equal("关闭上报", Ui.Run(() => f.Button2.Text));
-                Assert.True(DoAndWait(f, () => f.Button2.PerformClick(), Reply("08 .. 01 04 00 00 EA")));
+                Assert.True(DoAndWait(f, () => f.Button2.PerformClick(), Reply("07 .. 01 04 00 EA")));
                 Assert.Matches(Sent("08 5A 01 04 00 00 EA"), Txt(f));
                 Assert.Equal("开启上报", Ui.Run(() => f.Button2.Text));
             });

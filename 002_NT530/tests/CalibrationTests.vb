@@ -127,6 +127,22 @@ Public Class CalibrationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Run_EndingWithReportOff_EndsInAGreenRow()
+        Dim f = Ui.StartForm()
+        Try
+            Using d As New Device()
+                d.OpenIn(f)
+                BuildTable(f, "开启上报", "关闭上报")
+                RunTable(f)
+            End Using
+            Assert.Equal("成功", Ui.Run(Function() f.Label38.Text))
+            Assert.True(LastRowIs(f, Color.Green))
+        Finally
+            Ui.Close(f)
+        End Try
+    End Sub
+
     ''' <summary>获取服务器key three times in one session: each fetch gets its reply.</summary>
     <Fact>
     Public Sub KeyFetch_ThreeInARow_EachAnswered()
@@ -232,7 +248,7 @@ Public Class CalibrationTests
                    End Sub)
             parse(WriteProduction)   ' the command's own echo is not its answer
             Assert.Equal(0, f.SendNodeDic(0).SendNode.RecvStatus)
-            parse(Frame(1, 8, 0, 0))
+            parse(Frame(1, 8, 0))
             Assert.Equal(1, f.SendNodeDic(0).SendNode.RecvStatus)
             parse(ParamsReply(Produced + 3600))
             Assert.Equal({True, True, False}, {f.SendNodeDic(1).SendNode.RecvStatus = 1, f.IsSetTime, f.IsRuningTest})

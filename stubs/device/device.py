@@ -103,7 +103,7 @@ class Device:
             except (ValueError, IndexError, OverflowError, struct.error) as e:
                 self.log("set %02X %02X refused: %s" % (cls, cmd, e))
                 ok = 1
-            return frame(1, cmd, bytes([ok, 0]))
+            return frame(1, cmd, bytes([ok]))
         if cls == 2:
             return self.query(cmd)
         if cls == 3 and cmd == 0:
