@@ -647,7 +647,7 @@ Partial Public Class Form1
         Dim tb As TextBox = CType(sender, TextBox)
         If tb.TextLength > 0 Then
 
-            If CUInt(tb.Text) > 4096 Then
+            If CUInt(tb.Text) > 4095 Then
                 tb.Text = 4095
                 MsgBox(String.Format("超出范围:{0} 输入范围：0~4095", CUInt(tb.Text)))
             End If
@@ -663,7 +663,7 @@ Partial Public Class Form1
     Public Function Judge_Debounce_Range(sender As Object, e As EventArgs) As Byte
         Dim tb As TextBox = CType(sender, TextBox)
         If tb.TextLength > 0 Then
-            If CUInt(tb.Text) > 5000 Then
+            If CUInt(tb.Text) > 4999 Then
                 tb.Text = 4999
                 MsgBox(String.Format("超出范围:{0} 输入范围：0~4999", CUInt(tb.Text)))
             End If

@@ -120,9 +120,19 @@ Public Class DeviceTests
         End Sub)
     End Sub
 
+    ''' <summary>Types text into a box as the user does and closes the cap message it shows; returns the box's text.</summary>
+    Private Shared Function TypePastCap(f As Form1, box As TextBox, text As String) As String
+        Dim typing = f.BeginInvoke(Sub() box.Text = text)
+        Assert.True(Ui.WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(x) TypeOf x IsNot Form1), 5))
+        Ui.Run(Sub() Application.OpenForms.Cast(Of Form).First(Function(x) TypeOf x IsNot Form1).Close())
+        Assert.True(typing.AsyncWaitHandle.WaitOne(5000))
+        Return Ui.Run(Function() box.Text)
+    End Function
+
     <Fact>
     Public Sub A6A7_WrittenSettingsReadBack()
         WithDevice("", Sub(f, d)
+            Assert.Equal({"4095", "4999"}, {TypePastCap(f, f.TextBox20, "4096"), TypePastCap(f, f.TextBox3, "5000")})
             Dim boxes = Ui.Run(Function() {f.TextBox6, f.TextBox13, f.TextBox7, f.TextBox8, f.TextBox14, f.TextBox1, f.TextBox2, f.TextBox3, f.TextBox4, f.TextBox5, f.TextBox11,
                                           f.TextBox12, f.TextBox15, f.TextBox16, f.TextBox19, f.TextBox20, f.TextBox17, f.TextBox18, f.TextBox21, f.TextBox22, f.TextBox23, f.TextBox24})
             Dim values = {"31", "301", "3501", "501", "4", "2801", "1001", "151", "4999", "31", "101", "181", "101", "2201", "1001", "4095", "1002", "2501", "2.5", "", "1.7", "121"}
