@@ -195,15 +195,15 @@ Partial Public Class Form1
 
                                     Case 9
                                         Dim keybytes As Byte() = Slice(bytes, 5, 4)
-                                        RowData_Dic.Add("设备key", BytesLE4ToInt(keybytes))
+                                        RowData_Dic.Add("设备ClientId", BytesLE4ToInt(keybytes))
                                         ' bytes(1) holds the whole frame length, the same field
-                                        ' SetDeviceKey fills. Five header bytes, four key bytes
-                                        ' and one trailing byte leave length - 10 for the client
-                                        ' id. For example, a 30-byte frame gives a 20-byte id at
+                                        ' SetDeviceKey fills. Five header bytes, four ClientId
+                                        ' bytes and one trailing byte leave length - 10 for the
+                                        ' key. For example, a 30-byte frame gives a 20-byte key at
                                         ' indices 9..28. Slice returns an empty array when the
                                         ' range does not fit, which yields an empty string.
                                         Dim devClientBytes As Byte() = Slice(bytes, 9, bytes(1) - 10)
-                                        RowData_Dic.Add("设备ClientId", BytesToString(devClientBytes).Trim)
+                                        RowData_Dic.Add("设备key", BytesToString(devClientBytes).Trim)
                                     ' An unknown reply type stops parsing. The fields collected so
                                     ' far are still shown and stored.
                                     Case Else

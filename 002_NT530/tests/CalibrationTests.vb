@@ -36,8 +36,8 @@ Public Class CalibrationTests
     Private Shared ReadOnly WriteProduction As String = Frame({CByte(1), CByte(8)}.Concat(BitConverter.GetBytes(Produced)).ToArray())
     Private Shared ReadOnly Commands As New Dictionary(Of String, String) From {
         {"读取软件版本号", Frame(2, 3, 0, 0)}, {"读取实时值", Frame(2, 4, 0, 0)}, {"读取参数", Frame(2, 2, 0, 0)},
-        {"写生产时间", WriteProduction}, {"读取未知", Frame(2, 5, 0, 0)}}
-    Private Shared ReadOnly FullRun As String() = {"读取软件版本号", "获取服务器key", "设置设备key", "设置RTC时间", "延时",
+        {"写生产时间", WriteProduction}, {"读取未知", Frame(2, 5, 0, 0)}, {"读取设备key", Frame(2, 9, 0, 0)}}
+    Private Shared ReadOnly FullRun As String() = {"读取软件版本号", "获取服务器key", "设置设备key", "读取设备key", "设置RTC时间", "延时",
         "读取实时值", "写生产时间", "读取参数", "读取RTC时间"}
 
     ''' <summary>As a user in the advanced view (its table pane shown without the password InputBox):
@@ -117,7 +117,10 @@ Public Class CalibrationTests
             Assert.Equal({"12", "530", String.Concat(Enumerable.Range(0, 12).Select(Function(i) uuid.Substring(2 * i, 2) & " "))},
                          {row("软件版本号"), row("设备类型ID"), row("UUID")})
             Assert.NotEqual("", row("实时值"))
-            AssertSameRow(row, StartTests.SqliteTable("SELECT * FROM calibrationtest").Rows.Cast(Of DataRow).Single())
+            Dim sqlite = StartTests.SqliteTable("SELECT * FROM calibrationtest").Rows.Cast(Of DataRow).Single()
+            AssertSameRow(row, sqlite)
+            ' 读取设备key, after 设置设备key, gives back the key and the ClientId the API gave.
+            Assert.Equal({api.SecretKey, CStr(api.ClientId)}, {CStr(sqlite("设备key")), CStr(sqlite("设备ClientId"))})
             Using db As New DbExecutor(DbExecutor.DbTypeEnum.Mysql, f.DbConnString)
                 db.Open()
                 AssertSameRow(row, db.ExecuteDataTable($"SELECT * FROM calibrationtest WHERE UUID = '{row("UUID")}'", False).Rows.Cast(Of DataRow).Single())
