@@ -304,9 +304,9 @@ namespace NT318校时工具
                     {
                         // Bytes 6..11 hold year (after "20"), month, day, hour, minute and second in BCD.
                         DateTime datime = DateTime.Parse($"20{Hex2(databuff[6])}-{Hex2(databuff[7])}-{Hex2(databuff[8])} {Hex2(databuff[9])}:{Hex2(databuff[10])}:{Hex2(databuff[11])}");
-                        // PC time minus device time, in whole seconds. A device clock that runs
-                        // ahead gives a negative value, which is never flagged.
-                        long difdatime = (long)Math.Round((DateTime.Now - datime).TotalSeconds);
+                        // PC time minus device time, in whole seconds, taken either way, so a device
+                        // clock that runs ahead is flagged as one that runs behind.
+                        long difdatime = Math.Abs((long)Math.Round((DateTime.Now - datime).TotalSeconds));
                         // A device time equal to RTC_Time down to the second also fails the run.
                         IsRtcTime = datime.ToString("yyyy-MM-dd HH:mm:ss") == RTC_Time.ToString("yyyy-MM-dd HH:mm:ss") || difdatime > Timediffe;
                         if (IsRtcTime)

@@ -258,7 +258,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void Parsing_FailsTheRunOnAnotherProductionTime_OrAnRtcThatIsBehindOrStoodStill()
+        public void Parsing_FailsTheRunOnAnotherProductionTime_OrAnRtcThatIsOffOrStoodStill()
         {
             var f = Ui.StartForm();
             try
@@ -281,9 +281,9 @@ namespace NT318.Tests
                 }
 
                 // The last node's RTC reply: set 3 s ago and running, the very second of its
-                // setting, or 5 s behind the PC (more than Timediffe, 2 s).
+                // setting, or 5 s behind or ahead of the PC (more than Timediffe, 2 s).
                 var now = DateTime.Now;
-                foreach (var (rtc, setAt, failed) in new[] { (now, now.AddSeconds(-3), false), (now, now, true), (now.AddSeconds(-5), now.AddSeconds(-8), true) })
+                foreach (var (rtc, setAt, failed) in new[] { (now, now.AddSeconds(-3), false), (now, now, true), (now.AddSeconds(-5), now.AddSeconds(-8), true), (now.AddSeconds(5), now.AddSeconds(2), true) })
                 {
                     Ui.Run(() =>
                     {

@@ -481,10 +481,9 @@ Partial Public Class Form1
                                 Dim datime As DateTime = DateTime.Parse($"20{Hex2(databuff(6))}-{Hex2(databuff(7))}-{Hex2(databuff(8))} {Hex2(databuff(9))}:{Hex2(databuff(10))}:{Hex2(databuff(11))}")
                                 ' This is PC time minus device time, rounded to whole seconds by
                                 ' CLng. For example, PC 10:00:05 against device 10:00:02 gives 3,
-                                ' which is more than Timediffe (2) and is flagged. A device clock
-                                ' that runs ahead gives a negative value, which never passes this
-                                ' check.
-                                Dim difdatime As Long = CLng((Now - datime).TotalSeconds)
+                                ' which is more than Timediffe (2) and is flagged. It is taken
+                                ' either way, so a device clock that runs ahead is flagged too.
+                                Dim difdatime As Long = Math.Abs(CLng((Now - datime).TotalSeconds))
                                 Call Console.WriteLine($"RTC时间差 {difdatime}")
                                 ' A device time equal to RTC_Time down to the second also sets
                                 ' IsRtcTime and stops the run.

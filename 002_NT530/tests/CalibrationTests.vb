@@ -155,9 +155,10 @@ Public Class CalibrationTests
         Assert.Single(fetches.Result.Distinct())
     End Sub
 
-    ''' <summary>A device whose clock is behind and not set, and one that never answers a command.</summary>
+    ''' <summary>A device whose clock is behind or ahead and not set, and one that never answers a command.</summary>
     <Theory>
     <InlineData("--offset -600", "读取参数", "失败：设备RTC时钟故障")>
+    <InlineData("--offset 600", "读取参数", "失败：设备RTC时钟故障")>
     <InlineData("", "读取未知", "节点:读取未知 :发送失败！")>
     Public Sub Run_WithAFaultyDevice_EndsInARedRow(deviceArgs As String, second As String, info As String)
         Dim f = Ui.StartForm()
@@ -178,7 +179,7 @@ Public Class CalibrationTests
                 Assert.Equal(3, log.Split({" " & Frame(2, 5, 0, 0)}, StringSplitOptions.None).Length - 1)
                 Assert.Equal(0, Ui.Run(Function() f.SendNodeDic(2).SendNode.SendStatus))
             Else
-                Assert.InRange(Date.Parse(row("RTC时间")), Now.AddSeconds(-610), Now.AddSeconds(-590))
+                Assert.InRange(Math.Abs((Date.Parse(row("RTC时间")) - Now).TotalSeconds), 590, 610)
             End If
         Finally
             Ui.Close(f)
