@@ -341,10 +341,11 @@ namespace NT318校时工具
         //校验输入的文本
         private void ToolStripTextBox2_TextChanged(object sender, EventArgs e)
         {
-            // The flag starts true, and it becomes false for blank text or if any character is not
-            // a hex digit or a space.
+            // The flag starts true, and it becomes false for blank text, an odd number of hex
+            // digits (HexStringToByteArray reads them in pairs) or if any character is not a hex
+            // digit or a space.
             TextBox2check = true;
-            if (String.IsNullOrEmpty(ToolStripTextBox2.Text.Trim()))
+            if (String.IsNullOrEmpty(ToolStripTextBox2.Text.Trim()) || ToolStripTextBox2.Text.Replace(" ", "").Length % 2 == 1)
                 TextBox2check = false;
 
             String name;
@@ -357,10 +358,11 @@ namespace NT318校时工具
                 //小写英文字母a： %97 ~ %122            
                 if (!((string.CompareOrdinal(name, "0") >= 0) & (string.CompareOrdinal(name, "9") <= 0) | (string.CompareOrdinal(name.ToUpper(), "A") >= 0) & (string.CompareOrdinal(name.ToUpper(), "F") <= 0) | name.Equals(" ")))
                 {
-                    // The colour is set per character, so the colour left at the end reflects the
-                    // last character checked.
+                    // The check stops at the first character that is not a hex digit or a space, so
+                    // the text stays red.
                     ToolStripTextBox2.ForeColor = Color.Red;
                     TextBox2check = false;
+                    break;
                 }
                 else
                     ToolStripTextBox2.ForeColor = Color.Black;

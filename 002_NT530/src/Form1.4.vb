@@ -255,7 +255,8 @@ Partial Public Class Form1
 
     Private Sub ToolStripTextBox2_TextChanged(sender As Object, e As EventArgs) Handles ToolStripTextBox2.TextChanged
         TextBox2check = True
-        If String.IsNullOrEmpty(ToolStripTextBox2.Text.Trim()) Then
+        ' HexStringToByteArray reads the digits in pairs, so an odd number of them is refused too.
+        If String.IsNullOrEmpty(ToolStripTextBox2.Text.Trim()) OrElse ToolStripTextBox2.Text.Replace(" ", "").Length Mod 2 = 1 Then
             TextBox2check = False
         End If
 
@@ -267,6 +268,7 @@ Partial Public Class Form1
                 '字符串不为16进制的内容时，给出提示
                 ToolStripTextBox2.ForeColor = System.Drawing.Color.Red
                 TextBox2check = False
+                Exit For
             End If
         Next
     End Sub

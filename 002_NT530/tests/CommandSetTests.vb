@@ -21,6 +21,9 @@ Public Class CommandSetTests
                    End Sub)
             Ui.Press(f.ToolStripButton1)   ' red text is not added
             Assert.False(f.CommandSetDic.ContainsKey("读取软件版本号"))
+            Ui.Run(Sub() f.ToolStripTextBox2.Text = "AE 08 5B 02 03 00 00 E")
+            Ui.Press(f.ToolStripButton1)   ' nor an odd number of digits
+            Assert.False(f.CommandSetDic.ContainsKey("读取软件版本号"))
             Ui.Run(Sub()
                        f.ToolStripTextBox2.Text = "ae 08 5b 02 03 00 00 ea"
                        Assert.Equal(Color.Black, f.ToolStripTextBox2.ForeColor)
