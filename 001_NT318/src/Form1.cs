@@ -162,9 +162,9 @@ namespace NT318校时工具
         private void Button5_Click(object sender, EventArgs e) //读取服务器日志
         {
           byte[] bytes = new byte[21];
-                // Conversions.ToInteger throws if TextBox10 is empty or not numeric. BitConverter
+                // Val reads an empty or non-numeric TextBox10 as 0. BitConverter
                 // gives little-endian bytes on Windows, so byteArray[0] is the low byte.
-                byte[] byteArray =  BitConverter.GetBytes(Conversions.ToInteger(this.TextBox10.Text)); ;
+                byte[] byteArray =  BitConverter.GetBytes(Conversions.ToInteger(Conversion.Val(this.TextBox10.Text))); ;
 
              bytes[0] = 0xAE;//包头
              bytes[1] = 0x08;//包长度
@@ -223,8 +223,9 @@ namespace NT318校时工具
             if(this.g_Auto_Log_Query_Cnt >= 10)  //读取服务器日志
             {
                   this.g_Auto_Log_Query_Cnt = 0;
-                  int start = Conversions.ToInteger(this.TextBox10.Text);
-                  int max = Conversions.ToInteger(this.TextBox9.Text);                 
+                  // Val reads an empty or non-numeric box as 0, so a blank max stops after log 1.
+                  int start = Conversions.ToInteger(Conversion.Val(this.TextBox10.Text));
+                  int max = Conversions.ToInteger(Conversion.Val(this.TextBox9.Text));                 
                   if(this.SerialPort.IsOpen==true)
                   {
                       // The sequence number advances before the send, and the text box keeps the

@@ -116,6 +116,12 @@ namespace NT318.Tests
                 Assert.Equal(new[] { "1", "2", "3", "" }, Enumerable.Range(1, 4).Select(r => Ui.Run(() => f.Grid1.Cell(r, 1).Text)));
                 Assert.Equal(new[] { "传感器校准  LEL_0:1000  LEL_10:2200", "产品上电 ", "浓度报警  1850  12%   24℃" }, Enumerable.Range(1, 3).Select(content));
                 Assert.Equal("3", Ui.Run(() => f.TextBox10.Text));
+
+                // A blank last number reads as 0: the walk asks for record 1 and stops.
+                Ui.Run(() => f.TextBox9.Text = "");
+                Ui.Press(f.Button6);
+                Assert.True(Ui.WaitFor(() => f.Button6.Text == "一键查询" && !f.Timer1.Enabled, 3));
+                Assert.Equal("1", Ui.Run(() => f.TextBox10.Text));
             });
         }
     }

@@ -641,17 +641,17 @@ Partial Public Class Form1
     ''' <summary>
     ''' Caps the box that raised the event. Writing Text here raises TextChanged again, and the new
     ''' value (4095 or 0) passes the check, so the recursion ends. Text that is not a non-negative
-    ''' number makes CUInt throw.
+    ''' number becomes 0, as empty text does.
     ''' </summary>
     Public Function Judge_Volt_Range(sender As Object, e As EventArgs) As Byte
         Dim tb As TextBox = CType(sender, TextBox)
-        If tb.TextLength > 0 Then
+        If tb.TextLength > 0 AndAlso IsNumeric(tb.Text) AndAlso CDbl(tb.Text) >= 0 Then
 
-            If CUInt(tb.Text) > 4095 Then
+            If CDbl(tb.Text) > 4095 Then
                 tb.Text = 4095
                 MsgBox(String.Format("超出范围:{0} 输入范围：0~4095", CUInt(tb.Text)))
             End If
-        ElseIf tb.TextLength = 0 Then
+        Else
 
             tb.Text = 0
         End If
@@ -662,12 +662,12 @@ Partial Public Class Form1
     ''' </summary>
     Public Function Judge_Debounce_Range(sender As Object, e As EventArgs) As Byte
         Dim tb As TextBox = CType(sender, TextBox)
-        If tb.TextLength > 0 Then
-            If CUInt(tb.Text) > 4999 Then
+        If tb.TextLength > 0 AndAlso IsNumeric(tb.Text) AndAlso CDbl(tb.Text) >= 0 Then
+            If CDbl(tb.Text) > 4999 Then
                 tb.Text = 4999
                 MsgBox(String.Format("超出范围:{0} 输入范围：0~4999", CUInt(tb.Text)))
             End If
-        ElseIf tb.TextLength = 0 Then
+        Else
 
             tb.Text = 0
         End If

@@ -125,7 +125,7 @@ Partial Public Class Form1
 
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         Dim data = New Byte(20) {}
-        Dim arr = BitConverter.GetBytes(CInt(TextBox10.Text))
+        Dim arr = BitConverter.GetBytes(CInt(Val(TextBox10.Text)))
         data(0) = Convert.ToByte("AE", 16)
         data(1) = 8 ' Key
         data(2) = 0 'cs
@@ -163,8 +163,9 @@ Partial Public Class Form1
         g_Auto_Log_Query_Cnt += 1
         If g_Auto_Log_Query_Cnt >= 10 Then
             g_Auto_Log_Query_Cnt = 0
-            Dim n1 = CInt(TextBox10.Text)
-            Dim n2 = CInt(TextBox9.Text)
+            ' Val reads an empty or non-numeric box as 0, so a blank count stops after record 1.
+            Dim n1 = CInt(Val(TextBox10.Text))
+            Dim n2 = CInt(Val(TextBox9.Text))
             If SerialPort.IsOpen = True Then
                 n1 += 1
                 TextBox10.Text = n1

@@ -133,6 +133,12 @@ Public Class DeviceTests
     Public Sub A6A7_WrittenSettingsReadBack()
         WithDevice("", Sub(f, d)
             Assert.Equal({"4095", "4999"}, {TypePastCap(f, f.TextBox20, "4096"), TypePastCap(f, f.TextBox3, "5000")})
+            ' Text that is not a number becomes 0, as empty text does.
+            Ui.Run(Sub()
+                f.TextBox20.Text = "3a"
+                f.TextBox3.Text = "3a"
+            End Sub)
+            Assert.Equal({"0", "0"}, Ui.Run(Function() {f.TextBox20.Text, f.TextBox3.Text}))
             Dim boxes = Ui.Run(Function() {f.TextBox6, f.TextBox13, f.TextBox7, f.TextBox8, f.TextBox14, f.TextBox1, f.TextBox2, f.TextBox3, f.TextBox4, f.TextBox5, f.TextBox11,
                                           f.TextBox12, f.TextBox15, f.TextBox16, f.TextBox19, f.TextBox20, f.TextBox17, f.TextBox18, f.TextBox21, f.TextBox22, f.TextBox23, f.TextBox24})
             Dim values = {"31", "301", "3501", "501", "4", "2801", "1001", "151", "4999", "31", "101", "181", "101", "2201", "1001", "4095", "1002", "2501", "2.5", "", "1.7", "121"}
@@ -213,6 +219,11 @@ Public Class DeviceTests
             Ui.Press(f.Button6)
             Ui.Press(f.Button6)
             Assert.Equal(("一键查询", False), Ui.Run(Function() (f.Button6.Text, f.Timer1.Enabled)))
+            ' A blank count reads as 0: the walk asks for record 1 and stops.
+            Ui.Run(Sub() f.TextBox9.Text = "")
+            Ui.Press(f.Button6)
+            Assert.True(Ui.WaitFor(Function() f.Button6.Text = "一键查询" AndAlso Not f.Timer1.Enabled, 3))
+            Assert.Equal("1", Ui.Run(Function() f.TextBox10.Text))
         End Sub)
     End Sub
 
