@@ -39,11 +39,13 @@ namespace NT318校时工具
 
         /// <summary>
         /// Status 0 means never sent, so it returns true. Sent and unanswered returns true once
-        /// SendTimeout ms pass, while SendCount is 0 to 2. At SendCount 3 both statuses become 2.
+        /// SendTimeout ms pass, while SendCount is 0 to 2. At SendCount 3 both statuses become 2, and
+        /// from then on it returns false.
         /// </summary>
         public bool NeedResend()
         {
             if (SendStatus == 1 && RecvStatus == 1) return false;
+            if (SendStatus == 2) return false;
 
             if (SendStatus == 1)
             {

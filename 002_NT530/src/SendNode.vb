@@ -77,10 +77,11 @@ Public Class SendNode
     ''' <summary>
     ''' Status 0 means never sent, so it returns True. Sent and unanswered returns True once
     ''' SendTimeout ms pass, while SendCount is 0 to 2. With 1000 ms that gives up to 4 sends about
-    ''' 1 s apart. At SendCount 3 both statuses become 2.
+    ''' 1 s apart. At SendCount 3 both statuses become 2, and from then on it returns False.
     ''' </summary>
     Public Function NeedResend() As Boolean
         If SendStatus = 1 AndAlso RecvStatus = 1 Then Return False
+        If SendStatus = 2 Then Return False
 
         If SendStatus = 1 Then
             If SendCount < 3 Then
