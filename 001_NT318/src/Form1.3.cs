@@ -402,10 +402,11 @@ namespace NT318校时工具
         public void AppendTipText(string recordString, Color col)
         {
             // DataReceived and the run's thread are worker threads, so log text goes through
-            // Invoke, which blocks them until the UI has appended the text.
+            // BeginInvoke, which does not wait for the UI thread: one that is closing the port
+            // waits for DataReceived to return.
             if (RichTextBox1.InvokeRequired)
             {
-                RichTextBox1.Invoke(new Action(() => AppendTipText(recordString, col)));
+                RichTextBox1.BeginInvoke(new Action(() => AppendTipText(recordString, col)));
                 return;
             }
             // The log is cleared once it reaches 256 lines, which keeps the RichTextBox small.

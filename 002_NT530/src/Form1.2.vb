@@ -565,11 +565,11 @@ Partial Public Class Form1
 
     Public Sub AppendTipText(ByVal recordString As String, ByVal col As Color)
 
-        ' DataReceived runs on a worker thread, so log text goes through Invoke. Invoke blocks the
-        ' receive thread until the UI has appended the text.
+        ' DataReceived runs on a worker thread, so log text goes through BeginInvoke, which does not
+        ' wait for the UI thread: one that is closing the port waits for DataReceived to return.
         If RichTextBox1.InvokeRequired Then
 
-            RichTextBox1.Invoke(
+            RichTextBox1.BeginInvoke(
                 New Action(
                     Sub()
 
