@@ -595,11 +595,13 @@ namespace NT318校时工具
                 IsRtcTime = false;
                 SendNodeDic.Clear();
                 Label38.ForeColor = Color.Yellow;
-                // Rows holds only the header here, so there is nothing to run.
+                // Rows holds only the header here, so there is nothing to run, and the button goes
+                // back to 开始校时.
                 if (ProcessTable.Rows == 1)
                 {
                     Label38.Text = "命令列表为空！！！";
                     Label38.ForeColor = Color.Red;
+                    delToolStripButton3();
                     return;
                 }
                 else
@@ -693,8 +695,9 @@ namespace NT318校时工具
         {
             string strerr = string.Empty;
             // The nodes run strictly one after another. The next node starts only after the
-            // current one has a nonzero RecvStatus or the loop breaks out.
-            foreach ((string,SendNode) keyValuePair in SendNodeDic)
+            // current one has a nonzero RecvStatus or the loop breaks out. The loop walks a copy,
+            // as a new run clears and refills SendNodeDic before it aborts this thread.
+            foreach ((string,SendNode) keyValuePair in SendNodeDic.ToArray())
             {
                 
                 //等待节点发送完成

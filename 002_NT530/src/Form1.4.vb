@@ -440,6 +440,7 @@ Partial Public Class Form1
             If ProcessTable.Rows = 1 Then
                 Label38.Text = "命令列表为空！！！"
                 Label38.ForeColor = Color.Red
+                delToolStripButton3()
                 Exit Sub
             End If
             For i = 1 To ProcessTable.Rows - 1
@@ -496,7 +497,8 @@ Partial Public Class Form1
 
     Public Sub StartSendThreadRuning()
         Dim Result As String = String.Empty
-        For Each ByteDictionary In SendNodeDic
+        ' A copy is walked, as a new run clears and refills SendNodeDic before it aborts this thread.
+        For Each ByteDictionary In SendNodeDic.ToArray()
 
             If Not IsRuningTest Then
                 Exit For
