@@ -57,7 +57,9 @@ namespace NT318校时工具
                         this.Button2.Text = "开启上报";
                         this.Button2.ForeColor = System.Drawing.Color.Black;     
                     }
-              }           
+              }
+              else
+                  this.periodic_reporting_switch = (byte)(1 - this.periodic_reporting_switch);
         }
         
         private void Button3_Click(object sender, EventArgs e)    //发送模块属性

@@ -36,6 +36,8 @@ Partial Public Class Form1
                 Button2.Text = "开启上报"
                 Button2.ForeColor = Color.Black
             End If
+        Else
+            periodic_reporting_switch = 1 - periodic_reporting_switch
         End If
     End Sub
 
