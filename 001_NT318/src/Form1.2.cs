@@ -68,7 +68,9 @@ namespace NT318校时工具
 
             var response = request.GetResponse();
             StreamReader reader = new StreamReader(response.GetResponseStream());
-            return reader.ReadToEnd();
+            string responseData = reader.ReadToEnd();
+            response.Close();
+            return responseData;
         }
 
         public delegate void delegateToolStripButton3();

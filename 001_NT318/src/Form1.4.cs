@@ -116,11 +116,12 @@ namespace NT318校时工具
         {
             if (e.Row == 0 || e.Col != 2)
                 return;
-            // Choosing an alias fills its command, as hex, into column 3. An unknown alias is refused.
+            // Choosing an alias fills its command, as hex, into column 3. An unknown alias is refused;
+            // a cleared cell is not.
             string alias = ProcessTable.Cell(e.Row, 2).Text.Trim();
             if (CommandSetDic.ContainsKey(alias))
                 ProcessTable.Cell(e.Row, 3).Text = ByteArrayToHexString(CommandSetDic[alias]);
-            else
+            else if (alias.Length > 0)
             {
                 Interaction.MsgBox("命令别名不存在,请先添加别名和对应命令到命令集，再调用！！");
                 ProcessTable.Cell(e.Row, 2).Text = "";

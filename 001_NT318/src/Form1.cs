@@ -25,7 +25,7 @@ namespace NT318校时工具
           byte[] bytes = new byte[21];
 
                 // The switch is flipped before sending, so the frame carries the new state. The
-                // button only changes once SendPortData reports success.
+                // button only changes once SendPortData reports success; a failed send flips it back.
                 if (this.periodic_reporting_switch == 1)
                     this.periodic_reporting_switch = 0;
                 else

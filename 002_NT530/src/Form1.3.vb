@@ -459,9 +459,8 @@ Partial Public Class Form1
         txBuff(3) = 1 'Sn
         txBuff(4) = 9 ' cmd
 
-        ' DateTime subtraction ignores Kind, so the local wall-clock Now is counted as if it were
-        ' UTC.
-        Dim nowtime As Integer = CInt((DateTime.Now - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
+        ' DateTime subtraction ignores Kind, so the time is taken as UtcNow.
+        Dim nowtime As Integer = CInt((DateTime.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)
 
         ' BitConverter gives the lowest byte first on the little-endian PCs this runs on.
         Dim time() As Byte = BitConverter.GetBytes(nowtime)

@@ -677,6 +677,7 @@ Partial Public Class Form1
         '读取服务器返回信息
         Dim responseReader As System.IO.StreamReader = New System.IO.StreamReader(request.GetResponse().GetResponseStream())
         Dim responseData As String = responseReader.ReadToEnd()
+        responseReader.Close()
         Return responseData
     End Function
 

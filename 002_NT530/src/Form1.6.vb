@@ -38,7 +38,7 @@ Partial Public Class Form1
                     Dim commandbuff = CommandSetDic(ProcessTable.Cell(e.Row, 2).Text.Trim)
                     Dim commandStr = ByteArrayToHexString(commandbuff)
                     ProcessTable.Cell(e.Row, 3).Text = commandStr
-                Else
+                ElseIf ProcessTable.Cell(e.Row, 2).Text.Trim <> "" Then
                     MsgBox("命令别名不存在,请先添加别名和对应命令到命令集，再调用！！")
                     ProcessTable.Cell(e.Row, 2).Text = ""
                 End If
