@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# bash run.sh hosts         names in /etc/hosts, MariaDB on 127.0.0.1:3307, IoT API stand-in on :8086
+# bash run.sh hosts         names in /etc/hosts, MariaDB on 127.0.0.1:3307, IoT API stand-in (HTTPS) on :8086
 # bash run.sh test          the above, an X display, then dotnet test 002_NT530/tests and 001_NT318/tests
 # bash run.sh nt530 [args]  the above, builds NT530 and runs it against the device stand-in
 # bash run.sh nt318 [args]  the same for NT318, with the device's NT318 reply layout
@@ -43,8 +43,19 @@ hosts() {
   done
   mariadb --no-defaults --socket="$SOCK" -u "$(id -un)" -e "$sql"
   mariadb --no-defaults --socket="$SOCK" -u "$(id -un)" productionline_test < 002_NT530/src/Database/calibrationtest.sql
+  # The tools ask the API over HTTPS: a certificate for its names, trusted by the system and Mono.
+  local cert=/tmp/nt-api-cert.pem key=/tmp/nt-api-key.pem trusted=/usr/local/share/ca-certificates/nt-api-stand-in.crt
+  if [ ! -s "$cert" ] || [ ! -s "$key" ]; then
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=iot.example" \
+      -addext "subjectAltName=DNS:iot.example,DNS:iot.device-platform.example" \
+      -keyout "$key" -out "$cert" >/tmp/nt-api-cert.log 2>&1
+  fi
+  if ! cmp -s "$cert" "$trusted"; then
+    cp "$cert" "$trusted"
+    update-ca-certificates >/tmp/nt-api-cert.log 2>&1
+  fi
   if ! listening 8086; then
-    setsid python3 stubs/api/api.py 8086 /tmp/nt-api-devices.json >/tmp/nt-api.log 2>&1 < /dev/null &
+    setsid python3 stubs/api/api.py 8086 /tmp/nt-api-devices.json "$cert" "$key" >/tmp/nt-api.log 2>&1 < /dev/null &
     wait_for listening 8086
   fi
 }

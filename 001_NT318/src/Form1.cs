@@ -932,7 +932,7 @@ namespace NT318校时工具
             String jsonstr = Newtonsoft.Json.JsonConvert.SerializeObject(dic);
             try
             {
-                retStr = PostData2(@"http://iot.device-platform.example:8086/api/Deviceinfoes/GetOrUpdateDevice", string.Format("{0}", jsonstr));
+                retStr = PostData2(@"https://iot.device-platform.example:8086/api/Deviceinfoes/GetOrUpdateDevice", string.Format("{0}", jsonstr));
             }
             catch (Exception ex)
             {

@@ -612,7 +612,7 @@ Partial Public Class Form1
      {"Brandld", Brandld}}
         Dim datajson = JsonConvert.SerializeObject(data_)
         Try
-            result = PostData2("http://iot.example:8086/api/Deviceinfoes/GetOrUpdateDevice", $"{datajson}")
+            result = PostData2("https://iot.example:8086/api/Deviceinfoes/GetOrUpdateDevice", $"{datajson}")
         Catch ex As Exception
             MsgBox("网络API调用错误，请联系管理员。")
             Return Nothing

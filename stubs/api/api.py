@@ -1,16 +1,18 @@
 #!/usr/bin/env python3
 """IoT API stand-in: serves POST /api/Deviceinfoes/GetOrUpdateDevice for NT530 and NT318.
 
-Usage: python3 api.py [PORT] [STATE.json]   (default port 8086, memory only)
+Usage: python3 api.py [PORT] [STATE.json] [CERT.pem KEY.pem]   (default port 8086, memory only)
+With a certificate and key it serves HTTPS, as the tools ask for it.
 Get or create: the same Mcu_Uuid always gets the same ClientId and SecretKey; a new one gets
 the next ClientId (from 1001) and a new 16-digit key. An empty Mcu_Uuid gets IsOk false.
 """
-import json, secrets, sys, threading, time
+import json, secrets, ssl, sys, threading, time
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 
 PATH = "/api/Deviceinfoes/GetOrUpdateDevice"
 PORT = int(sys.argv[1]) if len(sys.argv) > 1 else 8086
 STATE = sys.argv[2] if len(sys.argv) > 2 else None
+CERT = sys.argv[3:5] if len(sys.argv) > 4 else None
 LOCK = threading.Lock()
 DEVICES = {}  # Mcu_Uuid -> DeviceInfo dict
 if STATE:
@@ -85,5 +87,9 @@ class Handler(BaseHTTPRequestHandler):
 
 if __name__ == "__main__":
     server = ThreadingHTTPServer(("127.0.0.1", PORT), Handler)
+    if CERT:
+        tls = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
+        tls.load_cert_chain(*CERT)
+        server.socket = tls.wrap_socket(server.socket, server_side=True)
     print(f"IoT API stand-in listening on 127.0.0.1:{PORT}", flush=True)
     server.serve_forever()
