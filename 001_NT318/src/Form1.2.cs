@@ -157,6 +157,14 @@ namespace NT318校时工具
                 if (tupleNode.Item1.Equals("获取服务器key"))
                 {
                     Program responseData = (Program)tupleNode.Item2.RecvDatadic;
+                    // A fetch that got no reply fails the record.
+                    if (responseData == null)
+                    {
+                        dic["测试结果"] = "0";
+                        dic["测试信息"] = $"节点:{tupleNode.Item1} :执行失败！";
+                        mssg = $"节点:{tupleNode.Item1} :执行失败！";
+                        break;
+                    }
                     dic.Add("服务器key", responseData.Response.SecretKey);
                     dic.Add("服务器ClientId", Convert.ToString(responseData.Response.ClientId));
                     continue;

@@ -165,6 +165,28 @@ namespace NT318.Tests
         }
 
         [Fact]
+        public void Run_OfAKeyFetchWithNoVersionRead_EndsInARedRow()
+        {
+            var f = Ui.StartForm();
+            try
+            {
+                using (var d = new Device())
+                {
+                    d.OpenIn(f);
+                    BuildTable(f, "获取服务器key", "读取RTC时间");
+                    RunTable(f);
+                }
+                Assert.Equal("失败", Ui.Run(() => f.Label38.Text));
+                Assert.True(LastRowIs(f, Color.Red));
+                Assert.Equal(("0", "节点:获取服务器key :执行失败！"), (LastRow(f)["测试结果"], LastRow(f)["测试信息"]));
+            }
+            finally
+            {
+                Ui.Close(f);
+            }
+        }
+
+        [Fact]
         public void Stop_AndAnEmptyTable_StoreNothing()
         {
             var f = Ui.StartForm();

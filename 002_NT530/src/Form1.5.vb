@@ -60,8 +60,14 @@ Partial Public Class Form1
 
             If item.Item1.Equals("获取服务器key") Then
                 ' The key-fetch reply is a parsed object rather than a byte frame, and it is
-                ' stored without checking the send status.
+                ' stored without checking the send status. A fetch that got no reply fails the row.
                 Dim model As Program = item.Item2.RecvDatadic
+                If IsNothing(model) Then
+                    RowData_Dic("测试结果") = "0"
+                    RowData_Dic("测试信息") = $"节点:{item.Item1} :执行失败！"
+                    Result = $"节点:{item.Item1} :执行失败！"
+                    Exit For
+                End If
                 RowData_Dic.Add("服务器key", model.Response.SecretKey)
                 RowData_Dic.Add("服务器ClientId", model.Response.ClientId)
                 Continue For

@@ -187,6 +187,23 @@ Public Class CalibrationTests
     End Sub
 
     <Fact>
+    Public Sub Run_OfAKeyFetchWithNoVersionRead_EndsInARedRow()
+        Dim f = Ui.StartForm()
+        Try
+            Using d As New Device()
+                d.OpenIn(f)
+                BuildTable(f, "获取服务器key", "读取RTC时间")
+                RunTable(f)
+            End Using
+            Assert.Equal("失败", Ui.Run(Function() f.Label38.Text))
+            Assert.True(LastRowIs(f, Color.Red))
+            Assert.Equal({"0", "节点:获取服务器key :执行失败！"}, {LastRow(f)("测试结果"), LastRow(f)("测试信息")})
+        Finally
+            Ui.Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Stop_AndAnEmptyTable_StoreNothing()
         Dim f = Ui.StartForm()
         Try
