@@ -33,7 +33,7 @@ hosts() {
   fi
   # The password is the one the NT530 code names in its connection string.
   local pw
-  pw=$(grep -o 'Pwd=[^;"]*' 002_NT530/src/Form1.2.vb | head -n1 | cut -d= -f2-)
+  pw=$(grep -o 'Pwd=[^;"]*' 002_NT530/src/Form1.SerialPort.vb | head -n1 | cut -d= -f2-)
   pw=${pw//\'/\'\'}
   local sql="CREATE DATABASE IF NOT EXISTS productionline_test CHARACTER SET utf8mb4;"
   for h in 127.0.0.1 localhost; do
