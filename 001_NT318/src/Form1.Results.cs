@@ -1,25 +1,14 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
-using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 using System.IO;
-using System.Net.Sockets;
 using System.Net;
 using Newtonsoft.Json;
 using System.Text;
-using System.Data.SqlClient;
-using FlexCell;
-using System.Security.Cryptography;
 using System.Data;
 using System.Data.Common;
 using Microsoft.VisualBasic;
-using static NT318校时工具.Program;
-using static System.Collections.Specialized.BitVector32;
-using MySql.Data.MySqlClient;
-using System.Data.SQLite;
-using static System.Net.Mime.MediaTypeNames;
-using static System.Windows.Forms.VisualStyles.VisualStyleElement;
 
 namespace NT318校时工具
 {

@@ -3,15 +3,11 @@ using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.Drawing;
 using System.IO;
-using System.IO.Ports;
 using System.Linq;
-using System.Text;
 using System.Threading;
 using System.Windows.Forms;
-using Label = System.Windows.Forms.Label;
 
 namespace NT318校时工具
 {

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.IO.Ports
 Imports System.Text
 Imports System.Threading
 Imports FlexCell

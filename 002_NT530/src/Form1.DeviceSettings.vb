@@ -1,9 +1,3 @@
-Imports System.IO.Ports
-Imports System.Text
-Imports FlexCell
-Imports MySql.Data.MySqlClient
-Imports Newtonsoft.Json
-
 Partial Public Class Form1
     Inherits Form
 

@@ -1,10 +1,5 @@
 Imports System.Data.Common
-Imports System.Runtime.CompilerServices.RuntimeHelpers
 Imports System.IO
-Imports System.Data.SqlClient
-Imports MySql.Data.MySqlClient
-Imports Newtonsoft.Json
-Imports System.Text
 
 Partial Public Class Form1
     Inherits Form

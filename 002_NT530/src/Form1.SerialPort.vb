@@ -1,10 +1,6 @@
-Imports System.Data.SQLite
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Threading
-Imports Microsoft.VisualBasic.FileIO
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Linq
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -1,13 +1,6 @@
 Option Explicit On
 
-Imports FlexCell.Grid
 Imports FlexCell
-Imports System.ComponentModel
-Imports System.IO.Ports
-Imports Newtonsoft
-Imports Newtonsoft.Json
-Imports System.Data.SqlClient
-Imports MySql.Data.MySqlClient
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

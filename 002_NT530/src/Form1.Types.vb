@@ -1,14 +1,3 @@
-Imports System.Data.OleDb
-Imports System.Data.SqlClient
-Imports System.Net.Sockets
-Imports System.Reflection.Emit
-Imports System.Runtime.Remoting.Contexts
-Imports System.Security.Cryptography
-Imports Microsoft.VisualBasic.Devices
-Imports Microsoft.VisualBasic.Logging
-Imports MySql.Data.MySqlClient
-Imports Newtonsoft.Json
-
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

@@ -1,7 +1,5 @@
 Imports System.Threading
 Imports FlexCell
-Imports MySql.Data.MySqlClient
-Imports System.Data.SQLite
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1

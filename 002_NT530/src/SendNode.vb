@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports Newtonsoft.Json
-
 ''' <summary>
 ''' Tracks one outgoing command, its retries and the replies gathered for it.
 ''' </summary>
