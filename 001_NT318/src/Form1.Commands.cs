@@ -14,12 +14,12 @@ namespace NT318校时工具
         /// </summary>
         private string SendPortData1(string Name, SendNode node)
         {
-            string sendSuccess = string.Empty;
+            string errorText = string.Empty;
             try
             {
                 byte[] send_hex = GetSendPortData1(Name);
                 if (send_hex == null || send_hex.Length == 0)
-                    sendSuccess = $"节点:{Name} :发送数据为空！";
+                    errorText = $"节点:{Name} :发送数据为空！";
                 node.SetSendData(send_hex);
 
                 SerialPort.Write(node.SendData, 0, node.SendData.Length);
@@ -27,9 +27,9 @@ namespace NT318校时工具
             }
             catch (Exception ex)
             {
-                sendSuccess = $"发送：【{Name}】失败！\r\n详情：\r\n{ex.Message}";
+                errorText = $"发送：【{Name}】失败！\r\n详情：\r\n{ex.Message}";
             }
-            return sendSuccess;
+            return errorText;
         }
 
         /// <summary>
@@ -77,13 +77,13 @@ namespace NT318校时工具
         /// </summary>
         private byte[] SetDeviceKey()
         {
-            for (int i = SendNodeDic.Count - 1; i >= 0; i--)
+            for (int i = SendNodes.Count - 1; i >= 0; i--)
             {
-                (string, SendNode) keyNode = SendNodeDic[i];
+                (string, SendNode) keyNode = SendNodes[i];
                 if (!keyNode.Item1.Equals("获取服务器key") || keyNode.Item2.RecvStatus != 1)
                     continue;
 
-                Program resModel = (Program)keyNode.Item2.RecvDatadic;
+                Program resModel = (Program)keyNode.Item2.ApiReply;
                 List<byte> DataPackage = new List<byte> { 0xAE, 0, 0, 0x01, 0x09 };
                 DataPackage.AddRange(BitConverter.GetBytes(resModel.Response.ClientId));
                 DataPackage.AddRange(StringToBytes(resModel.Response.SecretKey));

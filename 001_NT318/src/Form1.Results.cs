@@ -82,7 +82,7 @@ namespace NT318校时工具
                 // 在主线程上安全地更新UI
                 ToolStripButton3.Text = "开始校时";
                 ToolStripButton3.ForeColor = Color.Black;
-                IsRuningTest = false;
+                IsRunningTest = false;
                 IsStopTest = true;
             }
         }
@@ -94,7 +94,7 @@ namespace NT318校时工具
         }
 
         /// <summary>
-        /// Builds one result record from the replies of the test steps in SendNodeDic, shows it as
+        /// Builds one result record from the replies of the test steps in SendNodes, shows it as
         /// a table row, then inserts it into SQLite and MySQL. It returns an empty string when
         /// everything succeeded, otherwise the last failure message. The record starts as a pass
         /// ("1"/成功), and any later failure overwrites 测试结果, 测试信息 and mssg, so the last failure
@@ -116,7 +116,7 @@ namespace NT318校时工具
             dic.Add("测试结果", "1");
             dic.Add("测试信息", "成功");
 
-            if (IsSetTime)
+            if (IsSetTimeFailed)
             {
                 dic["测试结果"] = "0";
                 dic["测试信息"] = "失败：设置生产时间失败！";
@@ -125,7 +125,7 @@ namespace NT318校时工具
             }
             // This is checked after the set-time flag, so when both flags are set the RTC message
             // is the one kept.
-            if (IsRtcTime)
+            if (IsRtcTimeFailed)
             {
                 dic["测试结果"] = "0";
                 dic["测试信息"] = "失败：设备RTC时钟故障";
@@ -135,17 +135,17 @@ namespace NT318校时工具
             byte[] buf;
             (string, SendNode) tupleNode;
             bool unknownParse = false;
-            for (int i = 0; i < SendNodeDic.Count; i++)
+            for (int i = 0; i < SendNodes.Count; i++)
             {
-                tupleNode = SendNodeDic[i];
+                tupleNode = SendNodes[i];
                 // Delay steps carry no reply and are skipped.
                 if (tupleNode.Item1.Equals("延时")) continue;
 
                 // This step is read before the SendStatus check, so its reply is used whatever its
-                // send state. The cast requires RecvDatadic to hold the Program that the key fetch stored.
+                // send state. The cast requires ApiReply to hold the Program that the key fetch stored.
                 if (tupleNode.Item1.Equals("获取服务器key"))
                 {
-                    Program responseData = (Program)tupleNode.Item2.RecvDatadic;
+                    Program responseData = (Program)tupleNode.Item2.ApiReply;
                     // A fetch that got no reply fails the record.
                     if (responseData == null)
                     {
@@ -168,7 +168,7 @@ namespace NT318校时工具
                     {
                         if (tupleNode.Item2.RecvStatus == 1)
                         {
-                            buf = tupleNode.Item2.RecvDataLisr[0];
+                            buf = tupleNode.Item2.RecvDataList[0];
                             // The reply is accepted only when its bytes 3 and 4 echo the command.
                             // Otherwise the record fails and the loop stops.
                             if (tupleNode.Item2.SendData[3] == buf[3] && tupleNode.Item2.SendData[4] == buf[4])
@@ -314,7 +314,7 @@ namespace NT318校时工具
                                             dic.Add("基底值", CombineTwoBytesToDecimal(buf[11], buf[12]).ToString());
                                             // 差值 is signed: buf[13]=0xFF and buf[14]=0xFE give
                                             // -257.
-                                            dic.Add("差值", (CombineTwoBytesToDecimaShort(buf[13], buf[14]).ToString()));
+                                            dic.Add("差值", (CombineTwoBytesToShort(buf[13], buf[14]).ToString()));
 
                                             dic.Add("LEL百分比", CombineTwoBytesToDecimal(buf[15], buf[16]).ToString());
                                             dic.Add("稳定状态", CombineTwoBytesToDecimal(buf[17], buf[18]).ToString());
@@ -420,7 +420,7 @@ namespace NT318校时工具
                 {
                     dbSqlite.Open();
                     // Both databases receive the same dictionary under SqliteTableName. Its keys
-                    // must match the column names made in ClearDeviceform.
+                    // must match the column names made in CreateResultTable.
                     iRt = dbSqlite.ExecuteNonQuery(dbSqlite.CmdHelper.Insert(SqliteTableName, dic));
 
                     if (iRt == 0)
@@ -504,14 +504,14 @@ namespace NT318校时工具
         /// Makes sure the SQLite folder and result table exist and returns whether that worked. IF
         /// NOT EXISTS leaves an existing table and its rows untouched.
         /// </summary>
-        public bool ClearDeviceform()
+        public bool CreateResultTable()
         {
             DbConnectionStringBuilder connStrBuilder = new DbConnectionStringBuilder();
             connStrBuilder.Add("Data Source", $"{Sqlitedbpath}");
             string connectionString = connStrBuilder.ToString();
 
-            if (!Directory.Exists($"{FileCPatrh}" + @"\SQlitedb\"))
-                Directory.CreateDirectory($"{FileCPatrh}" + @"\SQlitedb\");
+            if (!Directory.Exists($"{ToolFolder}" + @"\SQlitedb\"))
+                Directory.CreateDirectory($"{ToolFolder}" + @"\SQlitedb\");
             // The column names must match the dictionary keys built in StoreTestDataInTheDatabase.
             string SQLstr = $@"CREATE TABLE IF NOT EXISTS {SqliteTableName} (
                                                                 id INTEGER PRIMARY KEY AUTOINCREMENT,          -- 替代 BIGINT AUTO_INCREMENT
@@ -672,7 +672,7 @@ namespace NT318校时工具
         /// Signed 16-bit with b2 as the high byte. The shift is unchecked so that 0x80 and above
         /// wrap to negative.
         /// </summary>
-        private short CombineTwoBytesToDecimaShort(byte b1, byte b2)
+        private short CombineTwoBytesToShort(byte b1, byte b2)
         {
             short bytes = (short)b2;
             bytes = unchecked((short)(bytes << 8));

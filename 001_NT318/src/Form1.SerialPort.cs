@@ -17,7 +17,7 @@ namespace NT318校时工具
         private byte[] _recvBuffer = new byte[255];
         private int _recvOffset;
         private DateTime _lastTime;
-        private string[] _baudItme = { "4800", "9600", "14400", "19200", "38400", "56000", "57600", "115200", "256000", "512000", "600000", "750000" };
+        private string[] _baudItems = { "4800", "9600", "14400", "19200", "38400", "56000", "57600", "115200", "256000", "512000", "600000", "750000" };
         public string DbConnString = "Server=db-host.example;Port=3307;Database=productionline_test;Uid=db_user;Pwd=YOUR_PASSWORD;charset=utf8;";
 
         private byte periodic_reporting_switch;
@@ -27,16 +27,16 @@ namespace NT318校时工具
         /// A list of tuples rather than a dictionary: insertion order is kept and an alias may
         /// appear more than once.
         /// </summary>
-        public List<(string, SendNode)> SendNodeDic;
+        public List<(string, SendNode)> SendNodes;
         public Thread StartSendThread;
         /// <summary>
         /// The PC time that the last 设置RTC时间 frame carried.
         /// </summary>
         public DateTime RTC_Time;
 
-        public bool isnotSendNode = false;
-        public bool IsSetTime = false;
-        public bool IsRtcTime = false;
+        public bool IsCalibrated = false;
+        public bool IsSetTimeFailed = false;
+        public bool IsRtcTimeFailed = false;
 
         private bool g_Auto_Log_Query_Enable = false;
         private int g_Auto_Log_Query_Cnt = 0;
@@ -44,9 +44,9 @@ namespace NT318校时工具
 
         // NT318's own folder, so that its SQLite table (same name, other columns than NT530's)
         // and its saved tables stay apart from NT530's.
-        public string FileCPatrh = @"C:\NT318_Tool";
+        public string ToolFolder = @"C:\NT318_Tool";
 
-        public bool IsRuningTest = false;
+        public bool IsRunningTest = false;
         public bool IsStopTest = false;
         public string Sqlitedbpath = @"C:\NT318_Tool\SQlitedb\test.db";
         public string SqliteTableName = "calibrationtest";
@@ -54,7 +54,7 @@ namespace NT318校时工具
         /// <summary>
         /// This is the allowed lag in seconds between PC time and device RTC time.
         /// </summary>
-        public int Timediffe = 2;
+        public int MaxTimeDiff = 2;
 
         public Form1()
         {
@@ -66,7 +66,7 @@ namespace NT318校时工具
             InitSerialPortBaud();
             Grid_Format_initial();
 
-            ClearDeviceform();
+            CreateResultTable();
             InitGrid_table();
             InitLoadProcessTable(true);
             InitCommandSetDic();
@@ -85,7 +85,7 @@ namespace NT318校时工具
         private void InitSerialPortBaud()
         {
             ComboBox9.Items.Clear();
-            ComboBox9.Items.AddRange(_baudItme);
+            ComboBox9.Items.AddRange(_baudItems);
 
             // The first baud rate (4800) is selected by default.
             if (ComboBox9.Items.Count > 1)
@@ -193,12 +193,12 @@ namespace NT318校时工具
         {
             DateTime now = DateTime.Now;
             // The interval is padded to six characters so the log columns stay aligned.
-            string interbvalString = $"{Math.Round((now - _lastTime).TotalMilliseconds, 0)}".PadRight(6);
+            string intervalString = $"{Math.Round((now - _lastTime).TotalMilliseconds, 0)}".PadRight(6);
             _lastTime = now;
 
             AppendTipText(head, color);
             AppendTipText("(" + now.ToString("HH:mm:ss:fff") + "-", Color.Black);
-            AppendTipText(interbvalString, Color.BlueViolet);
+            AppendTipText(intervalString, Color.BlueViolet);
             AppendTipText("):", Color.Black);
             AppendTipText(dataString + "\r\n", color);
         }
@@ -251,8 +251,8 @@ namespace NT318校时工具
             AppendTrafficLine("Com-RX:", Color.Blue, ByteToString(_recvBuffer, length));
             if (_recvBuffer[0] != 0xAE)
                 return;
-            if (IsRuningTest)
-                SendNodeDicParsing(_recvBuffer);
+            if (IsRunningTest)
+                SendNodesParsing(_recvBuffer);
             else if (_recvBuffer[3] == 3 && _recvBuffer[4] == 1)
                 Device_Log_Data_Parsing(Slice(_recvBuffer, 0, length));
         }
@@ -261,13 +261,13 @@ namespace NT318校时工具
         /// This walks the nodes that were sent but not yet answered (SendStatus 1, RecvStatus 0). It
         /// hands the reply to each node whose command it matches.
         /// </summary>
-        private void SendNodeDicParsing(byte[] databuff)
+        private void SendNodesParsing(byte[] databuff)
         {
             // Each node gets its own copy of the frame, because the next read overwrites _recvBuffer.
             byte[] buffinfo = (byte[])databuff.Clone();
-            for (int i = 0; i < SendNodeDic.Count; i++)
+            for (int i = 0; i < SendNodes.Count; i++)
             {
-                SendNode stateinfo = SendNodeDic[i].Item2;
+                SendNode stateinfo = SendNodes[i].Item2;
                 if (stateinfo.SendStatus != 1 || stateinfo.RecvStatus != 0)
                     continue;
 
@@ -280,36 +280,36 @@ namespace NT318校时工具
                     stateinfo.RecvRefresh(buffinfo);
                     if (databuff[4] == 0x02)
                     {
-                        // In a 02 02 reply, byte 5 = 0 sets isnotSendNode, and any other value clears it.
-                        isnotSendNode = databuff[5] == 0;
+                        // In a 02 02 reply, byte 5 = 0 sets IsCalibrated, and any other value clears it.
+                        IsCalibrated = databuff[5] == 0;
 
                         // On the second-to-last node, the node before it must be an answered 01 08
                         // whose payload bytes 5..8 equal the production time at bytes 58..61 of
-                        // this reply. A mismatch sets IsSetTime and ends the run.
-                        if (i == SendNodeDic.Count - 2)
+                        // this reply. A mismatch sets IsSetTimeFailed and ends the run.
+                        if (i == SendNodes.Count - 2)
                         {
-                            SendNode preDeauftnodde = SendNodeDic[i - 1].Item2;
-                            if (preDeauftnodde.SendStatus == 1 && preDeauftnodde.RecvStatus == 1 && preDeauftnodde.SendData[3] == 1 && preDeauftnodde.SendData[4] == 8)
+                            SendNode previousNode = SendNodes[i - 1].Item2;
+                            if (previousNode.SendStatus == 1 && previousNode.RecvStatus == 1 && previousNode.SendData[3] == 1 && previousNode.SendData[4] == 8)
                             {
-                                byte[] sent = preDeauftnodde.SendData;
-                                byte[] str = stateinfo.RecvDataLisr[0];
-                                IsSetTime = !CombineFourBytesToLong(sent[8], sent[7], sent[6], sent[5]).Equals(CombineFourBytesToLong(str[61], str[60], str[59], str[58]));
-                                if (IsSetTime)
-                                    IsRuningTest = false;
+                                byte[] sent = previousNode.SendData;
+                                byte[] str = stateinfo.RecvDataList[0];
+                                IsSetTimeFailed = !CombineFourBytesToLong(sent[8], sent[7], sent[6], sent[5]).Equals(CombineFourBytesToLong(str[61], str[60], str[59], str[58]));
+                                if (IsSetTimeFailed)
+                                    IsRunningTest = false;
                             }
                         }
                     }
-                    else if (databuff[4] == 0x01 && i == SendNodeDic.Count - 1)
+                    else if (databuff[4] == 0x01 && i == SendNodes.Count - 1)
                     {
                         // Bytes 6..11 hold year (after "20"), month, day, hour, minute and second in BCD.
-                        DateTime datime = DateTime.Parse($"20{Hex2(databuff[6])}-{Hex2(databuff[7])}-{Hex2(databuff[8])} {Hex2(databuff[9])}:{Hex2(databuff[10])}:{Hex2(databuff[11])}");
+                        DateTime deviceTime = DateTime.Parse($"20{Hex2(databuff[6])}-{Hex2(databuff[7])}-{Hex2(databuff[8])} {Hex2(databuff[9])}:{Hex2(databuff[10])}:{Hex2(databuff[11])}");
                         // PC time minus device time, in whole seconds, taken either way, so a device
                         // clock that runs ahead is flagged as one that runs behind.
-                        long difdatime = Math.Abs((long)Math.Round((DateTime.Now - datime).TotalSeconds));
+                        long timeDiff = Math.Abs((long)Math.Round((DateTime.Now - deviceTime).TotalSeconds));
                         // A device time equal to RTC_Time down to the second also fails the run.
-                        IsRtcTime = datime.ToString("yyyy-MM-dd HH:mm:ss") == RTC_Time.ToString("yyyy-MM-dd HH:mm:ss") || difdatime > Timediffe;
-                        if (IsRtcTime)
-                            IsRuningTest = false;
+                        IsRtcTimeFailed = deviceTime.ToString("yyyy-MM-dd HH:mm:ss") == RTC_Time.ToString("yyyy-MM-dd HH:mm:ss") || timeDiff > MaxTimeDiff;
+                        if (IsRtcTimeFailed)
+                            IsRunningTest = false;
                     }
                 }
                 else if (databuff[3] == stateinfo.SendData[3])

@@ -400,7 +400,7 @@ namespace NT318校时工具
             }
 
             // The run list is cleared on every load and rebuilt when a run starts.
-            this.SendNodeDic = new List<(string, SendNode)>();
+            this.SendNodes = new List<(string, SendNode)>();
         }
 
         public void SaveCommandSetDic()
@@ -408,16 +408,16 @@ namespace NT318校时工具
             // The command set must be written to the Tag before SaveFile, or the saved file would
             // hold the old set.
             this.ProcessTable.Cell(0, 0).Tag = Newtonsoft.Json.JsonConvert.SerializeObject(this.CommandSetDic);
-            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\CommandSetDic"))))
-                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\CommandSetDic")));
-            this.ProcessTable.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\CommandSetDic.flx")));
+            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic"))))
+                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic")));
+            this.ProcessTable.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx")));
 
-            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\Log"))))
-                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\Log")));
+            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\Log"))))
+                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\Log")));
 
             // Each save writes a new log file named by the current time to the second, for example
             // 20240101120000.flx.
-            this.Grid_table.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, string.Format(@"\Log\{0}.flx", DateAndTime.Now.ToString("yyyyMMddHHmmss")))));
+            this.Grid_table.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, string.Format(@"\Log\{0}.flx", DateAndTime.Now.ToString("yyyyMMddHHmmss")))));
         }
 
         public void InitLoadProcessTable(bool isFile = true)
@@ -425,9 +425,9 @@ namespace NT318校时工具
             // A saved table replaces the default layout completely, and the method returns without
             // building the columns.
             if (isFile)
-                if (File.Exists(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\CommandSetDic.flx"))))
+                if (File.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx"))))
                 {
-                    this.ProcessTable.OpenFile(Conversions.ToString(Operators.ConcatenateObject(this.FileCPatrh, @"\CommandSetDic.flx")));
+                    this.ProcessTable.OpenFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx")));
                     return;
                 }
 
@@ -586,12 +586,12 @@ namespace NT318校时工具
                 }
                 ToolStripButton3.Text = "停止校时";
                 ToolStripButton3.ForeColor = Color.Red;
-                IsRuningTest = true;
+                IsRunningTest = true;
                 IsStopTest = false;
-                isnotSendNode = true;
-                IsSetTime = false;
-                IsRtcTime = false;
-                SendNodeDic.Clear();
+                IsCalibrated = true;
+                IsSetTimeFailed = false;
+                IsRtcTimeFailed = false;
+                SendNodes.Clear();
                 Label38.ForeColor = Color.Yellow;
                 // Rows holds only the header here, so there is nothing to run, and the button goes
                 // back to 开始校时.
@@ -609,20 +609,20 @@ namespace NT318校时工具
                     // thread depends on that order when it searches earlier nodes.
                     for (int i = 1; i <= row; i++)
                         if (string.CompareOrdinal(ProcessTable.Cell(i, 1).Text, "1") == 0)
-                            this.SendNodeDic.Add((this.ProcessTable.Cell(i, 2).Text, new SendNode()));
+                            this.SendNodes.Add((this.ProcessTable.Cell(i, 2).Text, new SendNode()));
                     // Button24 is clicked before the thread starts.
                     Button24.PerformClick();
                     if (StartSendThread == null || StartSendThread.ThreadState == System.Threading.ThreadState.Stopped)
                     {
-                        StartSendThread = new Thread(new ThreadStart(StartSendThreadRuning));
+                        StartSendThread = new Thread(new ThreadStart(StartSendThreadRunning));
                         StartSendThread.Start();
                     }
                     else
                     {
                         // An existing thread that has not stopped is aborted before a new one
-                        // starts, so only one run walks SendNodeDic.
+                        // starts, so only one run walks SendNodes.
                         StartSendThread.Abort();
-                        StartSendThread = new Thread(new ThreadStart(StartSendThreadRuning));
+                        StartSendThread = new Thread(new ThreadStart(StartSendThreadRunning));
                         StartSendThread.Start();
                     }
 
@@ -632,7 +632,7 @@ namespace NT318校时工具
             {
                 ToolStripButton3.Text = "开始校时";
                 ToolStripButton3.ForeColor = Color.Black;
-                IsRuningTest = false;
+                IsRunningTest = false;
                 IsStopTest = true;
             }
 
@@ -689,31 +689,31 @@ namespace NT318校时工具
             }
         }
 
-        public void StartSendThreadRuning()
+        public void StartSendThreadRunning()
         {
             string strerr = string.Empty;
             // The nodes run strictly one after another. The next node starts only after the
             // current one has a nonzero RecvStatus or the loop breaks out. The loop walks a copy,
-            // as a new run clears and refills SendNodeDic before it aborts this thread.
-            foreach ((string,SendNode) keyValuePair in SendNodeDic.ToArray())
+            // as a new run clears and refills SendNodes before it aborts this thread.
+            foreach ((string,SendNode) keyValuePair in SendNodes.ToArray())
             {
                 
                 //等待节点发送完成
                 Console.WriteLine(keyValuePair.Item1);
                 if (keyValuePair.Item1.Equals("读取RTC时间"))
                     Console.WriteLine(keyValuePair.Item1);
-                if (IsRuningTest == false)
+                if (IsRunningTest == false)
                     break;
-                // If isnotSendNode has become false, the run fails before the next node.
-                if (isnotSendNode == false)
+                // If IsCalibrated has become false, the run fails before the next node.
+                if (IsCalibrated == false)
                 {
                     RefreshCaptureText(Color.Red, "校时失败!!");
-                    IsRuningTest = false;
+                    IsRunningTest = false;
                     break;
                 }
                 while (keyValuePair.Item2.RecvStatus == 0)
                 {
-                    if (IsRuningTest == false)
+                    if (IsRunningTest == false)
                         goto exit;
                     // The delay node never touches the port. It marks itself received after
                     // sleeping for the configured number of seconds.
@@ -735,9 +735,9 @@ namespace NT318校时工具
                         // This scans backward for the latest "读取软件版本号" node that has received a
                         // reply. If none matches, s1 ends as the first node and the check below
                         // rejects it.
-                        for (int p = SendNodeDic.Count - 1; p >= 0; p -= 1) 
+                        for (int p = SendNodes.Count - 1; p >= 0; p -= 1) 
                         {
-                           s1 = SendNodeDic[p];
+                           s1 = SendNodes[p];
                            if (s1.Item1.Equals("读取软件版本号") && (s1.Item2.RecvStatus == 1))
                            {
                                 break;
@@ -745,11 +745,11 @@ namespace NT318校时工具
                         }
                         if (s1.Item1 != null && s1.Item1.Equals("读取软件版本号") && s1.Item2.RecvStatus == 1)
                         { 
-                         byte[] data1 = s1.Item2.RecvDataLisr[0];
+                         byte[] data1 = s1.Item2.RecvDataList[0];
                           // Bytes 7-8 of the version reply give the machine type and bytes 9-10
                           // give the brand. Both are combined by CombineTwoBytesToDecimal.
-                          int  mcuUuid1 = CombineTwoBytesToDecimal(data1[7], data1[8]);
-                          int functionCode1 = CombineTwoBytesToDecimal(data1[9], data1[10]);
+                          int  machineType = CombineTwoBytesToDecimal(data1[7], data1[8]);
+                          int brandId = CombineTwoBytesToDecimal(data1[9], data1[10]);
                           string hex_mcuUuid = "";
 
                         // Byte 13 is the UUID length, and the UUID bytes follow from byte 14. For
@@ -758,19 +758,19 @@ namespace NT318校时工具
                                hex_mcuUuid += string.Format("{0} ", Hex2(data1[13 + t]));
                                hex_mcuUuid = hex_mcuUuid.Replace(" ", "");
                           
-                        Program program = API_AllocationBarCode(hex_mcuUuid, mcuUuid1, functionCode1);
+                        Program program = API_AllocationBarCode(hex_mcuUuid, machineType, brandId);
                         // When the service returns null, the node stays unreceived and the loop
                         // goes on to the send section below.
                         if (program != null)
                         {
                             AppendTipText(string.Format("Com-TX:( {0:HH:mm:ss:fff}):获取服务器ClientId：{1}key:{2}", Microsoft.VisualBasic.DateAndTime.Now, program.Response.ClientId, program.Response.SecretKey) + "\r\n", Color.Blue);
-                            keyValuePair.Item2.RecvDatadic = program;
+                            keyValuePair.Item2.ApiReply = program;
                             keyValuePair.Item2.RecvRefresh(new byte[1]);
                         }
                         }
                         else
                         {
-                            IsRuningTest = false;
+                            IsRunningTest = false;
                             RefreshCaptureText(Color.Red, string.Format("节点:{0} :执行失败！", keyValuePair.Item1));
                             break;
                         }
@@ -783,11 +783,11 @@ namespace NT318校时工具
                         // Both lookups scan backward once, and each keeps the latest matching
                         // node. This node completes only when both a fetched server key and a read
                         // device key exist.
-                        for (int p = SendNodeDic.Count - 1; p >= 0; p -= 1)
+                        for (int p = SendNodes.Count - 1; p >= 0; p -= 1)
                         {
                          if (s2.Item1 == null )  
                            {
-                              s2 = SendNodeDic[p];
+                              s2 = SendNodes[p];
                               if (s2.Item1.Equals("获取服务器key") && (s2.Item2.RecvStatus == 1))
                                   continue;
                               else
@@ -796,7 +796,7 @@ namespace NT318校时工具
                                      
                         if (d3.Item1 == null)
                         {
-                            d3 = SendNodeDic[p];
+                            d3 = SendNodes[p];
                             if (d3.Item1.Equals("读取设备key") && (d3.Item2.RecvStatus == 1))
                                 continue;
                             else
@@ -805,24 +805,24 @@ namespace NT318校时工具
                         }
                         if (s2.Item2 != null && d3.Item2 != null )
                         {
-                            int msslectkey;
-                            string clientid;
-                            byte[] data4 = d3.Item2.RecvDataLisr[0];
-                            byte[] bytes_msslectkey = Slice<byte>(data4, 5, 4);
+                            int deviceClientId;
+                            string deviceKey;
+                            byte[] data4 = d3.Item2.RecvDataList[0];
+                            byte[] field = Slice<byte>(data4, 5, 4);
                             // Bytes 5-8 of the device reply are read as a little-endian 4-byte
-                            // key.
-                            msslectkey = BytesLE4ToInt(bytes_msslectkey);
-                            // The client id runs from byte 9 up to just before the tail. Its
+                            // client id.
+                            deviceClientId = BytesLE4ToInt(field);
+                            // The key runs from byte 9 up to just before the tail. Its
                             // length is the frame length byte minus 10. For example, length 26
                             // gives 16 bytes.
-                            bytes_msslectkey = Slice<byte>(data4, 9, data4[1]-10);
-                            clientid = BytesToString(bytes_msslectkey).Trim();
+                            field = Slice<byte>(data4, 9, data4[1]-10);
+                            deviceKey = BytesToString(field).Trim();
 
-                         Program program = (Program)s2.Item2.RecvDatadic;
+                         Program program = (Program)s2.Item2.ApiReply;
 
                         // The node completes only if the device's key and client id equal the
                         // server's values. Otherwise it falls through and its frame is sent again.
-                        if (program.Response.SecretKey.Equals(msslectkey.ToString()) && program.Response.ClientId.Equals(clientid) )
+                        if (program.Response.SecretKey.Equals(deviceClientId.ToString()) && program.Response.ClientId.Equals(deviceKey) )
                         {
                             AppendTipText(string.Format("Com-TX:( {0:HH:mm:ss:fff}):获取服务器ClientId：{1}key:{2}", Microsoft.VisualBasic.DateAndTime.Now, program.Response.ClientId, program.Response.SecretKey) + "\r\n", Color.Blue);
                             keyValuePair.Item2.RecvRefresh(new byte[1]);
@@ -847,7 +847,7 @@ namespace NT318校时工具
                        
                         else
                         {
-                            IsRuningTest = false;
+                            IsRunningTest = false;
                             RefreshCaptureText(Color.Red, strerr);
                         }
 
@@ -867,7 +867,7 @@ namespace NT318校时工具
                             }
                             else
                             {
-                                IsRuningTest = false;
+                                IsRunningTest = false;
                                 RefreshCaptureText(Color.Red, strerr);
                             }
 
@@ -882,7 +882,7 @@ namespace NT318校时工具
                             }
                             else
                             {
-                                IsRuningTest = false;
+                                IsRunningTest = false;
                                 RefreshCaptureText(Color.Red, string.Format("节点:{0} :发送失败！", keyValuePair.Item1));
                             }
                         }
@@ -900,7 +900,7 @@ namespace NT318校时工具
             strerr = StoreTestDataInTheDatabase();
             if (String.IsNullOrEmpty(strerr))
             {
-                if (IsRuningTest)
+                if (IsRunningTest)
                     RefreshCaptureText(Color.Green, "校时完成！");
             }
             else
@@ -913,7 +913,7 @@ namespace NT318校时工具
         /// <summary>
         /// 设备上传 API 鉴权 ，获取“客户端ID/密钥”
         /// </summary>  
-        public static Program API_AllocationBarCode(String Mcu_Uuid, int MachineType, int Brandld)
+        public static Program API_AllocationBarCode(String Mcu_Uuid, int MachineType, int BrandId)
         {
             // Every failure returns null: a network error, an empty reply, bad JSON, or IsOk
             // false. The message boxes are shown from the calling thread.
@@ -923,7 +923,7 @@ namespace NT318校时工具
             // The keys are sent exactly as spelled here, including "Brandld".
             dic.Add("Mcu_Uuid", Mcu_Uuid);
             dic.Add("MachineType", Conversions.ToString(MachineType));
-            dic.Add("Brandld", Conversions.ToString(Brandld));
+            dic.Add("Brandld", Conversions.ToString(BrandId));
 
             String jsonstr = Newtonsoft.Json.JsonConvert.SerializeObject(dic);
             try

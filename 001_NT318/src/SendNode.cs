@@ -15,9 +15,9 @@ namespace NT318校时工具
         public int SendStatus { get; set; }
 
         public int RecvStatus { get; set; }
-        public List<byte[]> RecvDataLisr { get; set; } = new List<byte[]>();
+        public List<byte[]> RecvDataList { get; set; } = new List<byte[]>();
 
-        public object RecvDatadic { get; set; }
+        public object ApiReply { get; set; }
 
         /// <summary>
         /// Reply list and SendCount are kept, so replies from earlier use of the node stay in the list.
@@ -32,9 +32,9 @@ namespace NT318校时工具
 
         public void AddRecvData(byte[] RecvData)
         {
-            if (RecvDataLisr == null)
-                RecvDataLisr = new List<byte[]>();
-            RecvDataLisr.Add(RecvData);
+            if (RecvDataList == null)
+                RecvDataList = new List<byte[]>();
+            RecvDataList.Add(RecvData);
         }
 
         /// <summary>
@@ -68,9 +68,9 @@ namespace NT318校时工具
         /// <summary>
         /// Setting RecvStatus to 1 makes NeedResend return false for this node.
         /// </summary>
-        public void RecvRefresh(byte[] Mysenddata)
+        public void RecvRefresh(byte[] RecvData)
         {
-            AddRecvData(Mysenddata);
+            AddRecvData(RecvData);
             RecvStatus = 1;
         }
     }

@@ -153,7 +153,7 @@ namespace NT318.Tests
                     BuildTable(f, "读取软件版本号", "读取未知", "读取RTC时间");
                     RunTable(f);
                 }
-                Assert.Equal(("失败", 0), Ui.Run(() => (f.Label38.Text, f.SendNodeDic[2].Item2.SendStatus)));
+                Assert.Equal(("失败", 0), Ui.Run(() => (f.Label38.Text, f.SendNodes[2].Item2.SendStatus)));
                 Assert.Equal(3, Ui.Run(() => f.RichTextBox1.Text).Split(new[] { " " + Frame(2, 5, 0, 0) }, StringSplitOptions.None).Length - 1);
                 Assert.True(LastRowIs(f, Color.Red));
                 Assert.Equal(("0", "节点:读取未知 :发送失败！", "12"), (LastRow(f)["测试结果"], LastRow(f)["测试信息"], LastRow(f)["软件版本号"]));
@@ -197,11 +197,11 @@ namespace NT318.Tests
                     d.OpenIn(f);
                     BuildTable(f, "读取软件版本号", "延时", "读取RTC时间");
                     Ui.Press(f.ToolStripButton3);
-                    Assert.True(Ui.WaitFor(() => f.SendNodeDic[1].Item2.SendCount == 1, 5));   // in 延时
+                    Assert.True(Ui.WaitFor(() => f.SendNodes[1].Item2.SendCount == 1, 5));   // in 延时
                     Ui.Press(f.ToolStripButton3);
                     Assert.Equal("开始校时", Ui.Run(() => f.ToolStripButton3.Text));
                     Assert.True(f.StartSendThread.Join(5000));
-                    Assert.Equal(("失败", 0, 1), Ui.Run(() => (f.Label38.Text, f.SendNodeDic[2].Item2.SendStatus, f.Grid_table.Rows)));
+                    Assert.Equal(("失败", 0, 1), Ui.Run(() => (f.Label38.Text, f.SendNodes[2].Item2.SendStatus, f.Grid_table.Rows)));
                     // 重置流程 leaves no rows: the run is refused.
                     Ui.Press(f.ToolStripButton4);
                     var before = f.StartSendThread;
@@ -241,8 +241,8 @@ namespace NT318.Tests
                 {
                     var result = Ui.Run(() =>
                     {
-                        f.SendNodeDic.Clear();
-                        f.SendNodeDic.Add((c[0], Sent(c[1], c[2])));
+                        f.SendNodes.Clear();
+                        f.SendNodes.Add((c[0], Sent(c[1], c[2])));
                         return f.StoreTestDataInTheDatabase();
                     });
                     // The grid shows the row with its node's result; SQLite's NOT NULL columns left
@@ -285,37 +285,37 @@ namespace NT318.Tests
             var f = Ui.StartForm();
             try
             {
-                Action<string> parse = hex => Ui.CallPrivate(f, "SendNodeDicParsing", Bytes(hex, 255));
+                Action<string> parse = hex => Ui.CallPrivate(f, "SendNodesParsing", Bytes(hex, 255));
                 var write = Frame(new byte[] { 1, 8 }.Concat(BitConverter.GetBytes(Produced)).ToArray());
                 foreach (var (production, failed) in new[] { (Produced, false), (Produced + 3600, true) })
                 {
                     Ui.Run(() =>
                     {
-                        f.SendNodeDic.Clear();
-                        f.SendNodeDic.AddRange(new[] { ("写生产时间", Sent(write)), ("读取参数", Sent(Frame(2, 2, 0, 0))), ("读取RTC时间", new SendNode()) });
-                        f.IsRuningTest = true;
+                        f.SendNodes.Clear();
+                        f.SendNodes.AddRange(new[] { ("写生产时间", Sent(write)), ("读取参数", Sent(Frame(2, 2, 0, 0))), ("读取RTC时间", new SendNode()) });
+                        f.IsRunningTest = true;
                     });
                     parse(write);   // the command's own echo is not its answer
-                    Assert.Equal(0, f.SendNodeDic[0].Item2.RecvStatus);
+                    Assert.Equal(0, f.SendNodes[0].Item2.RecvStatus);
                     parse(Frame(1, 8, 0));
                     parse(ParamsReply(production));
-                    Assert.Equal((1, 1, failed, !failed), (f.SendNodeDic[0].Item2.RecvStatus, f.SendNodeDic[1].Item2.RecvStatus, f.IsSetTime, f.IsRuningTest));
+                    Assert.Equal((1, 1, failed, !failed), (f.SendNodes[0].Item2.RecvStatus, f.SendNodes[1].Item2.RecvStatus, f.IsSetTimeFailed, f.IsRunningTest));
                 }
 
                 // The last node's RTC reply: set 3 s ago and running, the very second of its
-                // setting, or 5 s behind or ahead of the PC (more than Timediffe, 2 s).
+                // setting, or 5 s behind or ahead of the PC (more than MaxTimeDiff, 2 s).
                 var now = DateTime.Now;
                 foreach (var (rtc, setAt, failed) in new[] { (now, now.AddSeconds(-3), false), (now, now, true), (now.AddSeconds(-5), now.AddSeconds(-8), true), (now.AddSeconds(5), now.AddSeconds(2), true) })
                 {
                     Ui.Run(() =>
                     {
-                        f.SendNodeDic.Clear();
-                        f.SendNodeDic.Add(("读取RTC时间", Sent(Frame(2, 1, 0, 0))));
+                        f.SendNodes.Clear();
+                        f.SendNodes.Add(("读取RTC时间", Sent(Frame(2, 1, 0, 0))));
                         f.RTC_Time = setAt;
-                        f.IsRuningTest = true;
+                        f.IsRunningTest = true;
                     });
                     parse(RtcReply(rtc));
-                    Assert.Equal((failed, !failed), (f.IsRtcTime, f.IsRuningTest));
+                    Assert.Equal((failed, !failed), (f.IsRtcTimeFailed, f.IsRunningTest));
                 }
             }
             finally

@@ -290,26 +290,26 @@ Partial Public Class Form1
         Else
             CommandSetDic = JsonConvert.DeserializeObject(Of Dictionary(Of String, Byte()))(tag_str)
         End If
-        SendNodeDic = New List(Of (Alias_ As String, SendNode As SendNode))
+        SendNodes = New List(Of (Alias_ As String, SendNode As SendNode))
     End Sub
 
     Public Sub SaveCommandSetDic()
         ProcessTable.Cell(0, 0).Tag = JsonConvert.SerializeObject(CommandSetDic)
-        If Not Directory.Exists(FileCPatrh & "\CommandSetDic") Then
-            Directory.CreateDirectory(FileCPatrh & "\CommandSetDic")
+        If Not Directory.Exists(ToolFolder & "\CommandSetDic") Then
+            Directory.CreateDirectory(ToolFolder & "\CommandSetDic")
         End If
-        ProcessTable.SaveFile(FileCPatrh & "\CommandSetDic.flx")
+        ProcessTable.SaveFile(ToolFolder & "\CommandSetDic.flx")
 
-        If Not Directory.Exists(FileCPatrh & "\Log") Then
-            Directory.CreateDirectory(FileCPatrh & "\Log")
+        If Not Directory.Exists(ToolFolder & "\Log") Then
+            Directory.CreateDirectory(ToolFolder & "\Log")
         End If
-        Grid_table.SaveFile(FileCPatrh & $"\Log\{Now.ToString("yyyyMMddHHmmss")}.flx")
+        Grid_table.SaveFile(ToolFolder & $"\Log\{Now.ToString("yyyyMMddHHmmss")}.flx")
     End Sub
 
     Public Sub InitLoadProcessTable(Optional isFile As Boolean = True)
         If isFile Then
-            If File.Exists(FileCPatrh & "\CommandSetDic.flx") Then
-                ProcessTable.OpenFile(FileCPatrh & "\CommandSetDic.flx")
+            If File.Exists(ToolFolder & "\CommandSetDic.flx") Then
+                ProcessTable.OpenFile(ToolFolder & "\CommandSetDic.flx")
                 Exit Sub
             End If
         End If
@@ -431,12 +431,12 @@ Partial Public Class Form1
             End If
             ToolStripButton3.Text = "停止校时"
             ToolStripButton3.ForeColor = Color.Red
-            IsRuningTest = True
+            IsRunningTest = True
             IsStopTest = False
-            isnotSendNode = True
-            IsSetTime = False
-            IsRtcTime = False
-            SendNodeDic.Clear()
+            IsCalibrated = True
+            IsSetTimeFailed = False
+            IsRtcTimeFailed = False
+            SendNodes.Clear()
             Label38.ForeColor = Color.Yellow
             If ProcessTable.Rows = 1 Then
                 Label38.Text = "命令列表为空！！！"
@@ -446,22 +446,22 @@ Partial Public Class Form1
             End If
             For i = 1 To ProcessTable.Rows - 1
                 If ProcessTable.Cell(i, 1).Text = "1" Then
-                    SendNodeDic.Add((ProcessTable.Cell(i, 2).Text, New SendNode()))
+                    SendNodes.Add((ProcessTable.Cell(i, 2).Text, New SendNode()))
                 End If
             Next
             Button24.PerformClick()
             If StartSendThread Is Nothing OrElse StartSendThread.ThreadState = System.Threading.ThreadState.Stopped Then
-                StartSendThread = New Thread(AddressOf StartSendThreadRuning)
+                StartSendThread = New Thread(AddressOf StartSendThreadRunning)
                 StartSendThread.Start()
             Else
                 StartSendThread.Abort()
-                StartSendThread = New Thread(AddressOf StartSendThreadRuning)
+                StartSendThread = New Thread(AddressOf StartSendThreadRunning)
                 StartSendThread.Start()
             End If
         Else
             ToolStripButton3.Text = "开始校时"
             ToolStripButton3.ForeColor = Color.Black
-            IsRuningTest = False
+            IsRunningTest = False
             IsStopTest = True
         End If
     End Sub
@@ -496,94 +496,94 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Public Sub StartSendThreadRuning()
+    Public Sub StartSendThreadRunning()
         Dim Result As String = String.Empty
-        ' A copy is walked, as a new run clears and refills SendNodeDic before it aborts this thread.
-        For Each ByteDictionary In SendNodeDic.ToArray()
+        ' A copy is walked, as a new run clears and refills SendNodes before it aborts this thread.
+        For Each entry In SendNodes.ToArray()
 
-            If Not IsRuningTest Then
+            If Not IsRunningTest Then
                 Exit For
             End If
-            If Not isnotSendNode Then
+            If Not IsCalibrated Then
                 RefreshCaptureText(Color.Red, "校时失败!!")
-                IsRuningTest = False
+                IsRunningTest = False
                 Exit For
             End If
             '处理本节点内容
 
-            While ByteDictionary.SendNode.RecvStatus = 0
-                If Not IsRuningTest Then
+            While entry.SendNode.RecvStatus = 0
+                If Not IsRunningTest Then
                     Exit For
                 End If
-                If ByteDictionary.Alias_.Equals("延时") Then
-                    ByteDictionary.SendNode.AddRecvData(CommandSetDic("延时"))
-                    ByteDictionary.SendNode.ResendRefresh()
+                If entry.Alias_.Equals("延时") Then
+                    entry.SendNode.AddRecvData(CommandSetDic("延时"))
+                    entry.SendNode.ResendRefresh()
                     Thread.Sleep(CommandSetDic("延时")(0) * 1000)
-                    ByteDictionary.SendNode.RecvRefresh(CommandSetDic("延时"))
+                    entry.SendNode.RecvRefresh(CommandSetDic("延时"))
                     Exit While
-                ElseIf ByteDictionary.Alias_.Equals("获取服务器key") Then
-                    ByteDictionary.SendNode.AddRecvData(New Byte(0) {})
-                    ByteDictionary.SendNode.ResendRefresh()
+                ElseIf entry.Alias_.Equals("获取服务器key") Then
+                    entry.SendNode.AddRecvData(New Byte(0) {})
+                    entry.SendNode.ResendRefresh()
                     AppendTipText($"Com-TX:( {Now:HH:mm:ss:fff}):获取服务器key" & vbCrLf, Color.Green)
-                    Dim dic_result As (Alias_ As String, SendNode As SendNode)
-                    For ii = SendNodeDic.Count - 1 To 0 Step -1
-                        dic_result = SendNodeDic(ii)
-                        If dic_result.Alias_.Equals("读取软件版本号") AndAlso dic_result.SendNode.RecvStatus = 1 Then
+                    Dim versionEntry As (Alias_ As String, SendNode As SendNode)
+                    For ii = SendNodes.Count - 1 To 0 Step -1
+                        versionEntry = SendNodes(ii)
+                        If versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = 1 Then
                             Exit For
                         End If
                     Next
-                    If Not IsNothing(dic_result) AndAlso dic_result.Alias_.Equals("读取软件版本号") AndAlso dic_result.SendNode.RecvStatus = 1 Then
-                        Dim buffer = dic_result.SendNode.RecvDataLisr(0)
+                    If Not IsNothing(versionEntry) AndAlso versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = 1 Then
+                        Dim buffer = versionEntry.SendNode.RecvDataList(0)
                         Dim MachineType = CombineTwoBytesToDecimal(buffer(7), buffer(8))
-                        Dim Brandld = CombineTwoBytesToDecimal(buffer(9), buffer(10))
+                        Dim BrandId = CombineTwoBytesToDecimal(buffer(9), buffer(10))
                         Dim Mcu_Uuid As String = ""
                         Dim Mcu_Uuid_len As Integer = buffer(13)
                         For ii = 1 To Mcu_Uuid_len
                             Mcu_Uuid &= $"{Hex2(buffer(13 + ii))} "
                         Next
                         Mcu_Uuid = Mcu_Uuid.Replace(" ", "")
-                        Dim data As Program = API_AllocationBarCode(Mcu_Uuid, MachineType, Brandld)
+                        Dim data As Program = API_AllocationBarCode(Mcu_Uuid, MachineType, BrandId)
                         If IsNothing(data) Then
                         Else
                             AppendTipText($"Com-TX:( {Now:HH:mm:ss:fff}):获取服务器ClientId：{data.Response.ClientId}key:{data.Response.SecretKey}" & vbCrLf, Color.Blue)
-                            ByteDictionary.SendNode.RecvDatadic = data
-                            ByteDictionary.SendNode.RecvRefresh(New Byte(0) {})
+                            entry.SendNode.ApiReply = data
+                            entry.SendNode.RecvRefresh(New Byte(0) {})
                         End If
                     Else
-                        IsRuningTest = False
-                        RefreshCaptureText(Color.Red, $"节点:{ByteDictionary.Alias_} :执行失败！")
+                        IsRunningTest = False
+                        RefreshCaptureText(Color.Red, $"节点:{entry.Alias_} :执行失败！")
                         Exit While
                     End If
                 End If
-                If ByteDictionary.SendNode.SendStatus = 0 Then
-                    Result = SendPortData1(ByteDictionary.Alias_, ByteDictionary.SendNode)
+                If entry.SendNode.SendStatus = 0 Then
+                    Result = SendPortData1(entry.Alias_, entry.SendNode)
                     AppendTipText("Com-TX:", Color.Green)
                     AppendTipText("(" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "):", Color.Black)
-                    AppendTipText(ByteToString(ByteDictionary.SendNode.SendData) & vbCrLf, Color.Green)
+                    AppendTipText(ByteToString(entry.SendNode.SendData) & vbCrLf, Color.Green)
                     If String.IsNullOrEmpty(Result) Then
-                        Result = $"节点:{ByteDictionary.Alias_} :发送成功！"
+                        Result = $"节点:{entry.Alias_} :发送成功！"
                         RefreshCaptureText(Color.Green, Result)
                     Else
-                        IsRuningTest = False
+                        IsRunningTest = False
                         RefreshCaptureText(Color.Red, Result)
                     End If
                 Else
                     '如果达到重发时限
-                    If ByteDictionary.SendNode.NeedResend() Then
-                        Result = SendPortData1(ByteDictionary.Alias_, ByteDictionary.SendNode)
+                    If entry.SendNode.NeedResend() Then
+                        Result = SendPortData1(entry.Alias_, entry.SendNode)
                         AppendTipText("Com-TX:", Color.Green)
                         AppendTipText("(" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "):", Color.Black)
-                        AppendTipText(ByteToString(ByteDictionary.SendNode.SendData) & vbCrLf, Color.Green)
+                        AppendTipText(ByteToString(entry.SendNode.SendData) & vbCrLf, Color.Green)
                         If String.IsNullOrEmpty(Result) Then
-                            Result = $"节点:{ByteDictionary.Alias_} :重发[{ByteDictionary.SendNode.SendCount}] 送成功！"
+                            Result = $"节点:{entry.Alias_} :重发[{entry.SendNode.SendCount}] 送成功！"
                             RefreshCaptureText(Color.Green, Result)
                         Else
-                            IsRuningTest = False
+                            IsRunningTest = False
                             RefreshCaptureText(Color.Red, Result)
                         End If
-                    ElseIf ByteDictionary.SendNode.SendCount >= 3 Then
-                        IsRuningTest = False
-                        RefreshCaptureText(Color.Red, $"节点:{ByteDictionary.Alias_} :发送失败！")
+                    ElseIf entry.SendNode.SendCount >= 3 Then
+                        IsRunningTest = False
+                        RefreshCaptureText(Color.Red, $"节点:{entry.Alias_} :发送失败！")
                     End If
                 End If
 
@@ -594,7 +594,7 @@ Partial Public Class Form1
 
         Dim save_info = StoreTestDataInTheDatabase()
         If String.IsNullOrEmpty(save_info) Then
-            If IsRuningTest Then
+            If IsRunningTest Then
                 RefreshCaptureText(Color.Green, "校时完成！")
             End If
         Else
@@ -603,12 +603,12 @@ Partial Public Class Form1
         delToolStripButton3()
     End Sub
 
-    Public Shared Function API_AllocationBarCode(Mcu_Uuid As String, MachineType As Integer, Brandld As Integer) As Program
+    Public Shared Function API_AllocationBarCode(Mcu_Uuid As String, MachineType As Integer, BrandId As Integer) As Program
         Dim result = String.Empty
         Dim data_ = New Dictionary(Of String, String) From
     {{"Mcu_Uuid", Mcu_Uuid},
      {"MachineType", MachineType},
-     {"Brandld", Brandld}}
+     {"Brandld", BrandId}}
         Dim datajson = JsonConvert.SerializeObject(data_)
         Try
             result = PostData2("https://iot.example:8086/api/Deviceinfoes/GetOrUpdateDevice", $"{datajson}")
@@ -687,7 +687,7 @@ Partial Public Class Form1
         Else
             ToolStripButton3.Text = "开始校时"
             ToolStripButton3.ForeColor = Color.Black
-            IsRuningTest = False
+            IsRunningTest = False
             IsStopTest = True
         End If
     End Sub

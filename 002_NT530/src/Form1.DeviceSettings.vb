@@ -359,15 +359,15 @@ Partial Public Class Form1
             Case 1
                 If buff(5) = 0 Then
                     AppendTipText("读取日志成功" & vbCrLf, Color.Blue) '读取成功
-                    Dim NumofLog(100) As Byte
+                    Dim logRecord(100) As Byte
                     ' Payload size is the frame length less 7 bytes: six header and status bytes
                     ' plus the end marker. A frame length of 21 gives the 14-byte record. A length
                     ' under 7 makes CByte throw.
                     Dim numbuf = CByte(buff(1) - 7)
 
-                    Array.Copy(buff, 6, NumofLog, 0, numbuf)
-                    AppendTipText("读取日志数据 ：" & ByteToString(NumofLog, numbuf) & vbCrLf, Color.Blue)
-                    Device_Log_Data_Parsing(NumofLog)
+                    Array.Copy(buff, 6, logRecord, 0, numbuf)
+                    AppendTipText("读取日志数据 ：" & ByteToString(logRecord, numbuf) & vbCrLf, Color.Blue)
+                    Device_Log_Data_Parsing(logRecord)
                 Else
                     AppendTipText("读取日志失败" & vbCrLf, Color.Blue) '读取失败
                 End If

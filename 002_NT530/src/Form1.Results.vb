@@ -7,7 +7,7 @@ Partial Public Class Form1
 
 #Region "数据库操作"
     ''' <summary>
-    ''' This builds one result row from the replies in SendNodeDic, shows it in the grid, and
+    ''' This builds one result row from the replies in SendNodes, shows it in the grid, and
     ''' inserts it into SQLite and then MySQL. It returns an empty string when nothing failed.
     ''' Otherwise it returns the last failure message, so a database error replaces an earlier test
     ''' failure in the returned text.
@@ -30,7 +30,7 @@ Partial Public Class Form1
 
         ' These flags only mark the row as failed. Parsing and storage still run, and a later node
         ' failure overwrites the message.
-        If IsSetTime Then
+        If IsSetTimeFailed Then
             RowData_Dic("测试结果") = "0"
             RowData_Dic("测试信息") = "失败：设置生产时间失败！"
             Result = "失败：设置生产时间失败！"
@@ -38,7 +38,7 @@ Partial Public Class Form1
 
         End If
 
-        If IsRtcTime Then
+        If IsRtcTimeFailed Then
             RowData_Dic("测试结果") = "0"
             RowData_Dic("测试信息") = "失败：设备RTC时钟故障"
             Result = "失败：设备RTC时钟故障"
@@ -47,8 +47,8 @@ Partial Public Class Form1
 
 
         ' Nodes are visited in send order. Delay nodes carry no reply.
-        For i As Integer = 0 To SendNodeDic.Count - 1
-            Dim item = SendNodeDic(i)
+        For i As Integer = 0 To SendNodes.Count - 1
+            Dim item = SendNodes(i)
             If item.Item1.Equals("延时") Then
                 Continue For
             End If
@@ -56,7 +56,7 @@ Partial Public Class Form1
             If item.Item1.Equals("获取服务器key") Then
                 ' The key-fetch reply is a parsed object rather than a byte frame, and it is
                 ' stored without checking the send status. A fetch that got no reply fails the row.
-                Dim model As Program = item.Item2.RecvDatadic
+                Dim model As Program = item.Item2.ApiReply
                 If IsNothing(model) Then
                     RowData_Dic("测试结果") = "0"
                     RowData_Dic("测试信息") = $"节点:{item.Item1} :执行失败！"
@@ -72,7 +72,7 @@ Partial Public Class Form1
                 ' add nothing. The reply must echo request bytes 3 and 4, or the row is failed.
                 If 2 = item.Item2.SendData(3) Then
                     If item.Item2.RecvStatus = 1 Then
-                        Dim bytes = item.Item2.RecvDataLisr(0)
+                        Dim bytes = item.Item2.RecvDataList(0)
                         Dim typeX = bytes(3)
                         Dim [type] = bytes(4)
                         If item.Item2.SendData(3) = typeX AndAlso item.Item2.SendData(4) = [type] Then
@@ -184,7 +184,7 @@ Partial Public Class Form1
                                         ' The difference can be negative, so it is read as a
                                         ' signed 16-bit value. For example, bytes &H38, &HFF give
                                         ' -200.
-                                        RowData_Dic.Add("差值", CombineTwoBytesToDecimaShort(bytes(13), bytes(14)))
+                                        RowData_Dic.Add("差值", CombineTwoBytesToShort(bytes(13), bytes(14)))
                                         RowData_Dic.Add("LEL百分比", CombineTwoBytesToDecimal(bytes(15), bytes(16)))
                                         RowData_Dic.Add("稳定状态", CombineTwoBytesToDecimal(bytes(17), bytes(18)))
                                         ' The two percentage fields are read with the arguments
@@ -195,16 +195,16 @@ Partial Public Class Form1
                                         RowData_Dic.Add("温度", CombineTwoBytesToDecimal(bytes(23), bytes(24)))
 
                                     Case 9
-                                        Dim keybytes As Byte() = Slice(bytes, 5, 4)
-                                        RowData_Dic.Add("设备ClientId", BytesLE4ToInt(keybytes))
+                                        Dim clientIdBytes As Byte() = Slice(bytes, 5, 4)
+                                        RowData_Dic.Add("设备ClientId", BytesLE4ToInt(clientIdBytes))
                                         ' bytes(1) holds the whole frame length, the same field
                                         ' SetDeviceKey fills. Five header bytes, four ClientId
                                         ' bytes and one trailing byte leave length - 10 for the
                                         ' key. For example, a 30-byte frame gives a 20-byte key at
                                         ' indices 9..28. Slice returns an empty array when the
                                         ' range does not fit, which yields an empty string.
-                                        Dim devClientBytes As Byte() = Slice(bytes, 9, bytes(1) - 10)
-                                        RowData_Dic.Add("设备key", BytesToString(devClientBytes).Trim)
+                                        Dim keyBytes As Byte() = Slice(bytes, 9, bytes(1) - 10)
+                                        RowData_Dic.Add("设备key", BytesToString(keyBytes).Trim)
                                     ' An unknown reply type stops parsing. The fields collected so
                                     ' far are still shown and stored.
                                     Case Else
@@ -318,13 +318,13 @@ Partial Public Class Form1
     ''' This only creates the folder and table when they are missing. Existing rows are kept. Any
     ''' key that StoreTestDataInTheDatabase can add needs a column here.
     ''' </summary>
-    Public Function ClearDeviceform() As Boolean
+    Public Function CreateResultTable() As Boolean
         Dim sb As New DbConnectionStringBuilder
         sb.Add("Data Source", Sqlitedbpath)
         Dim str As String = sb.ToString
 
-        If Not Directory.Exists(FileCPatrh & "\SQlitedb\") Then
-            Directory.CreateDirectory(FileCPatrh & "\SQlitedb\")
+        If Not Directory.Exists(ToolFolder & "\SQlitedb\") Then
+            Directory.CreateDirectory(ToolFolder & "\SQlitedb\")
         End If
 
         Dim _Deviceformsql As String = $"CREATE TABLE  IF NOT EXISTS [{SqliteTableName}] (
@@ -461,7 +461,7 @@ Partial Public Class Form1
         ' 300.
         Return (CInt(b2) * 256) + CInt(b1)
     End Function
-    Private Function CombineTwoBytesToDecimaShort(b1 As Byte, b2 As Byte) As Short
+    Private Function CombineTwoBytesToShort(b1 As Byte, b2 As Byte) As Short
         Dim sample As Short
 
         sample = b2
@@ -517,14 +517,14 @@ Partial Public Class Form1
     ''' Returns an empty string on success, otherwise the failure text.
     ''' </summary>
     Private Function SendPortData1(ByVal Name As String, node As SendNode) As String
-        Dim sendSuccess As String = String.Empty
+        Dim errorText As String = String.Empty
         Dim send_hex() As Byte
 
         Try
             send_hex = GetSendPortData1(Name)
             If send_hex Is Nothing OrElse send_hex.Length = 0 Then
 
-                sendSuccess = $"节点:{Name} :发送数据为空！"
+                errorText = $"节点:{Name} :发送数据为空！"
             End If
             node.SetSendData(send_hex)
 
@@ -533,9 +533,9 @@ Partial Public Class Form1
             node.ResendRefresh()
 
         Catch ex As Exception
-            sendSuccess = $"发送：【{Name}】失败！{vbCrLf}详情：{vbCrLf}{ex.Message}"
+            errorText = $"发送：【{Name}】失败！{vbCrLf}详情：{vbCrLf}{ex.Message}"
         End Try
-        Return sendSuccess
+        Return errorText
 
 
     End Function
@@ -584,8 +584,8 @@ Partial Public Class Form1
         Dim keyNode As (String, SendNode)
 
         ' The search runs from the end so the most recent successful key fetch is used.
-        For i As Integer = SendNodeDic.Count - 1 To 0 Step -1
-            keyNode = SendNodeDic.Item(i)
+        For i As Integer = SendNodes.Count - 1 To 0 Step -1
+            keyNode = SendNodes.Item(i)
             If keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = 1 Then
                 Exit For
             End If
@@ -594,7 +594,7 @@ Partial Public Class Form1
         ' The condition is checked again because the loop can finish without a match, leaving
         ' keyNode on the last node visited.
         If Not IsNothing(keyNode) AndAlso keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = 1 Then
-            Dim resModel As Program = keyNode.Item2.RecvDatadic
+            Dim resModel As Program = keyNode.Item2.ApiReply
             DataPackage.AddRange(IntTo4BytesLE(resModel.Response.ClientId))
             DataPackage.AddRange(StringToBytes(resModel.Response.SecretKey))
             DataPackage.Add(&HEA)

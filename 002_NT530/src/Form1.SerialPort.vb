@@ -9,12 +9,12 @@ Partial Public Class Form1
     ''' The receive buffer holds one frame of at most 255 bytes, indexes 0..254.
     ''' </summary>
     Private _recvBuffer(254) As Byte
-    Private _baudItme() As String = New String(11) {"4800", "9600", "14400", "19200", "38400", "56000", "57600", "115200", "256000", "512000", "600000", "750000"}
+    Private _baudItems() As String = New String(11) {"4800", "9600", "14400", "19200", "38400", "56000", "57600", "115200", "256000", "512000", "600000", "750000"}
     Public DbConnString As String = "Server=db-host.example;Port=3307;Database=productionline_test;Uid=db_user;Pwd=YOUR_PASSWORD;charset=utf8;"
 
-    Public isnotSendNode As Boolean = False
-    Public IsSetTime As Boolean = False
-    Public IsRtcTime As Boolean = False
+    Public IsCalibrated As Boolean = False
+    Public IsSetTimeFailed As Boolean = False
+    Public IsRtcTimeFailed As Boolean = False
 
     '定义一个自动记录数据读取的，不需要界面暴露给用户设置
     Private g_Auto_Log_Query_Enable As Boolean = False
@@ -26,17 +26,17 @@ Partial Public Class Form1
     Private Log_Data As New List(Of LOG_Data_List)
 
 
-    Public FileCPatrh = "C:\NT2406_Tool"
+    Public ToolFolder = "C:\NT2406_Tool"
 
-    Public IsRuningTest As Boolean = False
+    Public IsRunningTest As Boolean = False
     Public IsStopTest As Boolean = False
-    Public Sqlitedbpath As String = FileCPatrh & "\SQlitedb\test.db"
+    Public Sqlitedbpath As String = ToolFolder & "\SQlitedb\test.db"
     Public SqliteTableName As String = "calibrationtest"
 
     ''' <summary>
     ''' This is the allowed lag in seconds between PC time and device RTC time.
     ''' </summary>
-    Public Timediffe As Integer = 2
+    Public MaxTimeDiff As Integer = 2
 
     Public Sub New()
         InitializeComponent()
@@ -75,7 +75,7 @@ Partial Public Class Form1
         Call Grid_Format_initial()
 
         Call Show_Device_Setinfo_Info()
-        Call ClearDeviceform()
+        Call CreateResultTable()
         Call InitGrid_table()
         Call InitLoadProcessTable(True)
         Call InitCommandSetDic()
@@ -91,7 +91,7 @@ Partial Public Class Form1
 
     Private Sub InitSerialPortBaud()
         ComboBox9.Items.Clear()
-        ComboBox9.Items.AddRange(_baudItme)
+        ComboBox9.Items.AddRange(_baudItems)
 
         ' The first baud rate (4800) is selected by default.
         If ComboBox9.Items.Count > 1 Then
@@ -193,12 +193,12 @@ Partial Public Class Form1
         ' last frame in either direction. The first frame measures from DateTime.MinValue and
         ' shows a very large number.
         _nowTime = Now
-        _timeInterbval = _nowTime - _lastTime
+        _timeInterval = _nowTime - _lastTime
         _lastTime = _nowTime
 
-        Dim interbvalString = $"{System.Math.Round(_timeInterbval.TotalMilliseconds, 0)}"
+        Dim intervalString = $"{System.Math.Round(_timeInterval.TotalMilliseconds, 0)}"
         ' The interval is padded to six characters so the log columns stay aligned.
-        interbvalString = interbvalString.PadRight(6)
+        intervalString = intervalString.PadRight(6)
 
         Dim timeString = $"{Now:HH:mm:ss:fff}"
 
@@ -208,7 +208,7 @@ Partial Public Class Form1
 
             Call AppendTipText("Com-TX:", Color.Green)
             Call AppendTipText("(" + timeString + "-", Color.Black)
-            Call AppendTipText(interbvalString, Color.BlueViolet)
+            Call AppendTipText(intervalString, Color.BlueViolet)
             Call AppendTipText("):", Color.Black)
             Call AppendTipText(dataString + vbCrLf, Color.Green)
 
@@ -231,11 +231,11 @@ Partial Public Class Form1
         Dim dataString As String = ByteToString(dataBuff, dataLen)
 
         _nowTime = Now
-        _timeInterbval = _nowTime - _lastTime
+        _timeInterval = _nowTime - _lastTime
         _lastTime = _nowTime
 
-        Dim interbvalString = $"{System.Math.Round(_timeInterbval.TotalMilliseconds, 0)}"
-        interbvalString = interbvalString.PadRight(6)
+        Dim intervalString = $"{System.Math.Round(_timeInterval.TotalMilliseconds, 0)}"
+        intervalString = intervalString.PadRight(6)
 
         Dim timeString = $"{Now:HH:mm:ss:fff}"
 
@@ -245,7 +245,7 @@ Partial Public Class Form1
 
             Call AppendTipText("Com-TX:", Color.Green)
             Call AppendTipText("(" + timeString + "-", Color.Black)
-            Call AppendTipText(interbvalString, Color.BlueViolet)
+            Call AppendTipText(intervalString, Color.BlueViolet)
             Call AppendTipText("):", Color.Black)
             Call AppendTipText(dataString + vbCrLf, Color.Green)
 
@@ -288,7 +288,7 @@ Partial Public Class Form1
                         SerialPort.Read(_recvBuffer, _recvOffset, 255 - _recvOffset)
                         Call ShowPortReceData(_recvBuffer)
 
-                        If IsRuningTest Then
+                        If IsRunningTest Then
 
                             Call ProcessAnalyticalData(_recvBuffer)
                         Else
@@ -322,7 +322,7 @@ Partial Public Class Form1
                 ' The parsers get the whole 255-byte buffer rather than tempBuff, so their fixed
                 ' indexes such as 12 or 53 stay in range even for short replies. tempBuff only
                 ' holds the bytes that were really received, for display and text output.
-                If IsRuningTest Then
+                If IsRunningTest Then
 
                     Call ProcessAnalyticalData(_recvBuffer)
                 Else
@@ -342,7 +342,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' This parser is used during a test run. A status frame (F0 F0 F0 F0) only refreshes the state
-    ''' label. A 0xAE frame goes to SendNodeDicParsing. It returns 0 only for a status frame, and 1
+    ''' label. A 0xAE frame goes to SendNodesParsing. It returns 0 only for a status frame, and 1
     ''' otherwise, including after parsing a 0xAE frame.
     ''' </summary>
     Private Function ProcessAnalyticalData(ByVal databuff() As Byte) As Byte
@@ -395,7 +395,7 @@ Partial Public Class Form1
         Else
 
             If databuff(0) = &HAE Then
-                SendNodeDicParsing(databuff)
+                SendNodesParsing(databuff)
 
             Else
                 Return 1
@@ -412,16 +412,16 @@ Partial Public Class Form1
     ''' This walks the nodes that were sent but not yet answered (SendStatus 1, RecvStatus 0). It
     ''' hands the reply to each node whose command it matches.
     ''' </summary>
-    Private Sub SendNodeDicParsing(databuff As Byte())
+    Private Sub SendNodesParsing(databuff As Byte())
 
-        Dim nextDeaultNode, preDeauftnodde As SendNode
+        Dim nextDeaultNode, previousNode As SendNode
         Dim value1, value2 As String
         ' Each node gets its own copy of the frame, because the next read overwrites _recvBuffer.
         Dim buffinfo As Byte() = New Byte(databuff.Length - 1) {}
         Array.Copy(databuff, 0, buffinfo, 0, buffinfo.Length)
-        For i As Integer = 0 To (SendNodeDic.Count - 1) Step 1
+        For i As Integer = 0 To (SendNodes.Count - 1) Step 1
 
-            Dim stateinfo = SendNodeDic.Item(i).Item2
+            Dim stateinfo = SendNodes.Item(i).Item2
 
             If stateinfo.SendStatus = 1 AndAlso stateinfo.RecvStatus = 0 Then
 
@@ -432,35 +432,35 @@ Partial Public Class Form1
                     If databuff(3) = stateinfo.SendData(3) AndAlso databuff(4) = stateinfo.SendData(4) Then
                         stateinfo.RecvRefresh(buffinfo)
                         If databuff(3) = &H2 AndAlso databuff(4) = &H2 Then
-                            ' In a 02 02 reply, byte 5 = 0 sets isnotSendNode, and any other value
+                            ' In a 02 02 reply, byte 5 = 0 sets IsCalibrated, and any other value
                             ' clears it.
                             If databuff(5) = 0 Then
 
-                                isnotSendNode = True
+                                IsCalibrated = True
                             Else
-                                isnotSendNode = False
+                                IsCalibrated = False
                             End If
 
                             ' This check runs on the second-to-last node. It reads the node before
-                            ' it at i - 1, which only works when SendNodeDic holds at least three
+                            ' it at i - 1, which only works when SendNodes holds at least three
                             ' nodes. That earlier node must be an answered 01 08 command.
-                            If i = SendNodeDic.Count - 2 Then
-                                preDeauftnodde = SendNodeDic.Item(i - 1).Item2
-                                If preDeauftnodde.SendStatus = 1 AndAlso preDeauftnodde.RecvStatus = 1 Then
-                                    If preDeauftnodde.SendData(3) = 1 AndAlso preDeauftnodde.SendData(4) = 8 Then
+                            If i = SendNodes.Count - 2 Then
+                                previousNode = SendNodes.Item(i - 1).Item2
+                                If previousNode.SendStatus = 1 AndAlso previousNode.RecvStatus = 1 Then
+                                    If previousNode.SendData(3) = 1 AndAlso previousNode.SendData(4) = 8 Then
 
                                         ' The payload bytes 5..8 that were sent are compared with
                                         ' bytes 50..53 of the first stored reply, both passed in
-                                        ' reverse order. A match clears IsSetTime. A mismatch sets
-                                        ' IsSetTime and ends the test run.
-                                        value1 = CombineFourBytesToLong(preDeauftnodde.SendData(8), preDeauftnodde.SendData(7), preDeauftnodde.SendData(6), preDeauftnodde.SendData(5))
-                                        Dim str = stateinfo.RecvDataLisr.Item(0)
+                                        ' reverse order. A match clears IsSetTimeFailed. A mismatch sets
+                                        ' IsSetTimeFailed and ends the test run.
+                                        value1 = CombineFourBytesToLong(previousNode.SendData(8), previousNode.SendData(7), previousNode.SendData(6), previousNode.SendData(5))
+                                        Dim str = stateinfo.RecvDataList.Item(0)
                                         value2 = CombineFourBytesToLong(str(53), str(52), str(51), str(50))
                                         If value1.Equals(value2) Then
-                                            IsSetTime = False
+                                            IsSetTimeFailed = False
                                         Else
-                                            IsSetTime = True
-                                            IsRuningTest = False
+                                            IsSetTimeFailed = True
+                                            IsRunningTest = False
                                         End If
                                     End If
                                 End If
@@ -470,28 +470,28 @@ Partial Public Class Form1
                         End If
 
                         If databuff(3) = &H2 AndAlso databuff(4) = &H1 Then
-                            If i = SendNodeDic.Count - 1 Then
+                            If i = SendNodes.Count - 1 Then
 
                                 ' Bytes 6..11 hold year (after "20"), month, day, hour, minute and
                                 ' second, one byte each.
-                                Dim datime As DateTime = DateTime.Parse($"20{Hex2(databuff(6))}-{Hex2(databuff(7))}-{Hex2(databuff(8))} {Hex2(databuff(9))}:{Hex2(databuff(10))}:{Hex2(databuff(11))}")
+                                Dim deviceTime As DateTime = DateTime.Parse($"20{Hex2(databuff(6))}-{Hex2(databuff(7))}-{Hex2(databuff(8))} {Hex2(databuff(9))}:{Hex2(databuff(10))}:{Hex2(databuff(11))}")
                                 ' This is PC time minus device time, rounded to whole seconds by
                                 ' CLng. For example, PC 10:00:05 against device 10:00:02 gives 3,
-                                ' which is more than Timediffe (2) and is flagged. It is taken
+                                ' which is more than MaxTimeDiff (2) and is flagged. It is taken
                                 ' either way, so a device clock that runs ahead is flagged too.
-                                Dim difdatime As Long = Math.Abs(CLng((Now - datime).TotalSeconds))
-                                Call Console.WriteLine($"RTC时间差 {difdatime}")
+                                Dim timeDiff As Long = Math.Abs(CLng((Now - deviceTime).TotalSeconds))
+                                Call Console.WriteLine($"RTC时间差 {timeDiff}")
                                 ' A device time equal to RTC_Time down to the second also sets
-                                ' IsRtcTime and stops the run.
-                                If RTC_Time.Year = datime.Year AndAlso RTC_Time.Month = datime.Month AndAlso RTC_Time.Day = datime.Day AndAlso RTC_Time.Hour = datime.Hour AndAlso RTC_Time.Minute = datime.Minute AndAlso RTC_Time.Second = datime.Second Then
-                                    IsRtcTime = True
-                                    IsRuningTest = False
+                                ' IsRtcTimeFailed and stops the run.
+                                If RTC_Time.Year = deviceTime.Year AndAlso RTC_Time.Month = deviceTime.Month AndAlso RTC_Time.Day = deviceTime.Day AndAlso RTC_Time.Hour = deviceTime.Hour AndAlso RTC_Time.Minute = deviceTime.Minute AndAlso RTC_Time.Second = deviceTime.Second Then
+                                    IsRtcTimeFailed = True
+                                    IsRunningTest = False
                                 Else
-                                    If difdatime > Timediffe Then '设备RT时间不正常，出现很长时间差
-                                        IsRtcTime = True
-                                        IsRuningTest = False
+                                    If timeDiff > MaxTimeDiff Then '设备RT时间不正常，出现很长时间差
+                                        IsRtcTimeFailed = True
+                                        IsRunningTest = False
                                     Else
-                                        IsRtcTime = False
+                                        IsRtcTimeFailed = False
                                     End If
                                 End If
 
@@ -526,17 +526,17 @@ Partial Public Class Form1
         Dim dataString As String = ByteToString(databuff)
 
         _nowTime = Now
-        _timeInterbval = _nowTime - _lastTime
+        _timeInterval = _nowTime - _lastTime
         _lastTime = _nowTime
 
-        Dim interbvalString = $"{System.Math.Round(_timeInterbval.TotalMilliseconds, 0)}"
-        interbvalString = interbvalString.PadRight(6)
+        Dim intervalString = $"{System.Math.Round(_timeInterval.TotalMilliseconds, 0)}"
+        intervalString = intervalString.PadRight(6)
 
         Dim timeString = $"{Now:HH:mm:ss:fff}"
 
         Call AppendTipText("Com-RX:", Color.Blue)
         Call AppendTipText("(" + timeString + "-", Color.Black)
-        Call AppendTipText(interbvalString, Color.BlueViolet)
+        Call AppendTipText(intervalString, Color.BlueViolet)
         Call AppendTipText("):", Color.Black)
         Call AppendTipText(dataString + vbCrLf, Color.Blue)
     End Sub

@@ -103,11 +103,11 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ToolStripTextBox1_TextChanged(sender As Object, e As EventArgs) Handles ToolStripTextBox1.TextChanged
-        If Integer.TryParse(ToolStripTextBox1.Text, Timediffe) Then
+        If Integer.TryParse(ToolStripTextBox1.Text, MaxTimeDiff) Then
 
         Else
             ToolStripTextBox1.Text = "2"
-            Timediffe = 2
+            MaxTimeDiff = 2
         End If
     End Sub
 

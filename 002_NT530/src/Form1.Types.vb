@@ -3,7 +3,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Keeps each part of one timestamp as a separate integer field; the millisecond field is named
-    ''' milliscond.
+    ''' millisecond.
     ''' </summary>
     Public Class LOG_DATE
         Public year As Integer '年
@@ -12,7 +12,7 @@ Partial Public Class Form1
         Public hour As Integer '时
         Public minute As Integer '分
         Public second As Integer '秒
-        Public milliscond As Integer '毫秒
+        Public millisecond As Integer '毫秒
     End Class
 
     ''' <summary>

@@ -7,7 +7,7 @@ Partial Public Class Form1
 
     Private _nowTime As DateTime
     Private _lastTime As DateTime
-    Private _timeInterbval As TimeSpan
+    Private _timeInterval As TimeSpan
     Private _recvOffset As Integer
     ''' <summary>
     ''' A Byte holds 0 to 255.
@@ -24,7 +24,7 @@ Partial Public Class Form1
     ''' This is a list of tuples rather than a dictionary. Insertion order is kept, a key may appear
     ''' more than once, and finding a key means a linear scan.
     ''' </summary>
-    Public SendNodeDic As List(Of (Alias_ As String, SendNode As SendNode))
+    Public SendNodes As List(Of (Alias_ As String, SendNode As SendNode))
     ''' <summary>
     ''' A Thread object can be started only once. Starting it again throws ThreadStateException, so
     ''' each run needs a new Thread.

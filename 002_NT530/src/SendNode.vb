@@ -30,9 +30,9 @@ Public Class SendNode
     Public Property SendStatus As Integer
 
     Public Property RecvStatus As Integer
-    Public Property RecvDataLisr As List(Of Byte())
+    Public Property RecvDataList As List(Of Byte())
 
-    Public Property RecvDatadic As Object
+    Public Property ApiReply As Object
 
 
     ''' <summary>
@@ -41,7 +41,7 @@ Public Class SendNode
     ''' </summary>
     Public Sub New()
 
-        RecvDataLisr = New List(Of Byte())()
+        RecvDataList = New List(Of Byte())()
     End Sub
     Public Sub New(ByVal Mysenddata As Byte())
         SendData = Mysenddata
@@ -50,7 +50,7 @@ Public Class SendNode
         RecvStatus = 0
         SendStatus = 0
 
-        RecvDataLisr = New List(Of Byte())()
+        RecvDataList = New List(Of Byte())()
     End Sub
 
     ''' <summary>
@@ -65,10 +65,10 @@ Public Class SendNode
     End Sub
 
     Public Sub AddRecvData(ByVal RecvData As Byte())
-        If RecvDataLisr Is Nothing Then
-            RecvDataLisr = New List(Of Byte())()
+        If RecvDataList Is Nothing Then
+            RecvDataList = New List(Of Byte())()
         End If
-        RecvDataLisr.Add(RecvData)
+        RecvDataList.Add(RecvData)
     End Sub
 
     ''' <summary>
@@ -113,8 +113,8 @@ Public Class SendNode
     ''' <summary>
     ''' Setting RecvStatus to 1 makes NeedResend return False for this node.
     ''' </summary>
-    Public Sub RecvRefresh(ByVal Mysenddata As Byte())
-        AddRecvData(Mysenddata)
+    Public Sub RecvRefresh(ByVal RecvData As Byte())
+        AddRecvData(RecvData)
         RecvStatus = 1
     End Sub
 

@@ -177,7 +177,7 @@ Public Class CalibrationTests
                 ' Sent three times, then the run ends before the next row is sent.
                 Dim log = Ui.Run(Function() f.RichTextBox1.Text)
                 Assert.Equal(3, log.Split({" " & Frame(2, 5, 0, 0)}, StringSplitOptions.None).Length - 1)
-                Assert.Equal(0, Ui.Run(Function() f.SendNodeDic(2).SendNode.SendStatus))
+                Assert.Equal(0, Ui.Run(Function() f.SendNodes(2).SendNode.SendStatus))
             Else
                 Assert.InRange(Math.Abs((Date.Parse(row("RTC时间")) - Now).TotalSeconds), 590, 610)
             End If
@@ -211,11 +211,11 @@ Public Class CalibrationTests
                 d.OpenIn(f)
                 BuildTable(f, "读取软件版本号", "延时", "读取RTC时间")
                 Ui.Press(f.ToolStripButton3)
-                Assert.True(Ui.WaitFor(Function() f.SendNodeDic(1).SendNode.SendCount = 1, 5))   ' in 延时
+                Assert.True(Ui.WaitFor(Function() f.SendNodes(1).SendNode.SendCount = 1, 5))   ' in 延时
                 Ui.Press(f.ToolStripButton3)
                 Assert.Equal("开始校时", Ui.Run(Function() f.ToolStripButton3.Text))
                 Assert.True(f.StartSendThread.Join(5000))
-                Assert.Equal({"失败", "0", "1"}, Ui.Run(Function() {f.Label38.Text, CStr(f.SendNodeDic(2).SendNode.SendStatus), CStr(f.Grid_table.Rows)}))
+                Assert.Equal({"失败", "0", "1"}, Ui.Run(Function() {f.Label38.Text, CStr(f.SendNodes(2).SendNode.SendStatus), CStr(f.Grid_table.Rows)}))
                 ' 重置 leaves no rows: the run is refused.
                 Ui.Press(f.ToolStripButton4)
                 Dim before = f.StartSendThread
@@ -245,8 +245,8 @@ Public Class CalibrationTests
             For Each c In {({"读取未知", Frame(2, 5, 0, 0), Frame(2, 5, 0), "节点:读取未知 :接收数据未找到对应解析方式！"}),
                            ({"读取软件版本号", Frame(2, 3, 0, 0), Frame(2, 4, 0), "节点:读取软件版本号 :接收数据异常！"})}
                 Ui.Run(Sub()
-                           f.SendNodeDic.Clear()
-                           f.SendNodeDic.Add((c(0), Sent(c(1), c(2))))
+                           f.SendNodes.Clear()
+                           f.SendNodes.Add((c(0), Sent(c(1), c(2))))
                            Assert.Equal(c(3), f.StoreTestDataInTheDatabase())
                        End Sub)
                 Assert.Equal({"0", c(3)}, {LastRow(f)("测试结果"), LastRow(f)("测试信息")})
@@ -261,31 +261,31 @@ Public Class CalibrationTests
     Public Sub Parsing_FailsTheRunOnAnotherProductionTimeOrAnRtcReadInTheSecondOfItsSetting()
         Dim f = Ui.StartForm()
         Try
-            Dim parse = Sub(hex As String) Ui.CallPrivate(f, "SendNodeDicParsing", Bytes(hex, 255))
+            Dim parse = Sub(hex As String) Ui.CallPrivate(f, "SendNodesParsing", Bytes(hex, 255))
             Ui.Run(Sub()
-                       f.SendNodeDic.Clear()
-                       f.SendNodeDic.AddRange({("写生产时间", Sent(WriteProduction)), ("读取参数", Sent(Frame(2, 2, 0, 0))), ("读取RTC时间", New SendNode())})
-                       f.IsRuningTest = True
+                       f.SendNodes.Clear()
+                       f.SendNodes.AddRange({("写生产时间", Sent(WriteProduction)), ("读取参数", Sent(Frame(2, 2, 0, 0))), ("读取RTC时间", New SendNode())})
+                       f.IsRunningTest = True
                    End Sub)
             parse(WriteProduction)   ' the command's own echo is not its answer
-            Assert.Equal(0, f.SendNodeDic(0).SendNode.RecvStatus)
+            Assert.Equal(0, f.SendNodes(0).SendNode.RecvStatus)
             parse(Frame(1, 8, 0))
-            Assert.Equal(1, f.SendNodeDic(0).SendNode.RecvStatus)
+            Assert.Equal(1, f.SendNodes(0).SendNode.RecvStatus)
             parse(ParamsReply(Produced + 3600))
-            Assert.Equal({True, True, False}, {f.SendNodeDic(1).SendNode.RecvStatus = 1, f.IsSetTime, f.IsRuningTest})
+            Assert.Equal({True, True, False}, {f.SendNodes(1).SendNode.RecvStatus = 1, f.IsSetTimeFailed, f.IsRunningTest})
             Ui.Run(Sub() f.StoreTestDataInTheDatabase())
             Assert.Equal("0", LastRow(f)("测试结果"))
 
             Dim n = Now, rtc = New Date(n.Year, n.Month, n.Day, n.Hour, n.Minute, n.Second)
             Dim bcd = Function(v As Integer) Convert.ToByte(v.ToString("00"), 16)
             Ui.Run(Sub()
-                       f.SendNodeDic.Clear()
-                       f.SendNodeDic.Add(("读取RTC时间", Sent(Frame(2, 1, 0, 0))))
+                       f.SendNodes.Clear()
+                       f.SendNodes.Add(("读取RTC时间", Sent(Frame(2, 1, 0, 0))))
                        f.RTC_Time = rtc
-                       f.IsRuningTest = True
+                       f.IsRunningTest = True
                    End Sub)
             parse(Frame(2, 1, 0, bcd(rtc.Year Mod 100), bcd(rtc.Month), bcd(rtc.Day), bcd(rtc.Hour), bcd(rtc.Minute), bcd(rtc.Second), CByte(rtc.DayOfWeek)))
-            Assert.Equal({True, False}, {f.IsRtcTime, f.IsRuningTest})
+            Assert.Equal({True, False}, {f.IsRtcTimeFailed, f.IsRunningTest})
         Finally
             Ui.Close(f)
         End Try
@@ -313,7 +313,7 @@ Public Class CalibrationTests
 
             g = Ui.StartForm(False)
             Ui.Run(Sub()
-                       Assert.Equal({"/dev/ttyVsaved", "5", "5"}, {g.ComboBox8.Text, g.ToolStripTextBox1.Text, CStr(g.Timediffe)})
+                       Assert.Equal({"/dev/ttyVsaved", "5", "5"}, {g.ComboBox8.Text, g.ToolStripTextBox1.Text, CStr(g.MaxTimeDiff)})
                        Assert.Equal(3, g.ProcessTable.Rows)
                        Assert.Equal({"1", "写生产时间", WriteProduction}, {g.ProcessTable.Cell(2, 1).Text, g.ProcessTable.Cell(2, 2).Text, g.ProcessTable.Cell(2, 3).Text})
                        Assert.Equal(WriteProduction, String.Join(" ", g.CommandSetDic("写生产时间").Select(Function(b) b.ToString("X2"))))

@@ -79,7 +79,7 @@ Public Class CommandSetTests
     End Sub
 End Class
 
-''' <summary>ToolStripTextBox1: the RTC tolerance of the run (Timediffe).</summary>
+''' <summary>ToolStripTextBox1: the RTC tolerance of the run (MaxTimeDiff).</summary>
 Public Class ToleranceTests
     <Fact>
     Public Sub Tolerance_TakesDigitsOnlyAndFallsBackToTwo()
@@ -89,10 +89,10 @@ Public Class ToleranceTests
             Ui.CallPrivate(f, "ToolStripTextBox1_KeyPress", Nothing, letter)
             Assert.True(letter.Handled)
             Ui.Run(Sub() f.ToolStripTextBox1.Text = "5")
-            Assert.Equal(5, f.Timediffe)
+            Assert.Equal(5, f.MaxTimeDiff)
             Ui.Run(Sub() f.ToolStripTextBox1.Text = "")
             Assert.Equal("2", Ui.Run(Function() f.ToolStripTextBox1.Text))
-            Assert.Equal(2, f.Timediffe)
+            Assert.Equal(2, f.MaxTimeDiff)
         Finally
             Ui.Close(f)
         End Try

@@ -43,8 +43,8 @@ Public Class RuleTests
     Public Sub StoreTestData_StoppedRunStoresNothingAndACompletedRunLandsInSqlite()
         Dim f = Ui.StartForm()
         Try
-            f.SendNodeDic.Add(("读取RTC时间", Answered({&HAE, 8, &H5C, 2, 1, 0, 0, &HEA}, {&HAE, 14, 0, 2, 1, 0, &H26, &H12, &H16, &H10, &H20, &H30, 3, &HEA})))
-            f.SendNodeDic.Add(("读取软件版本号", Answered({&HAE, 8, &H5B, 2, 3, 0, 0, &HEA}, {&HAE, 18, 0, 2, 3, &H12, 3, &H12, 2, 1, 0, &H12, 2, 2, &HAB, &HCD, &HEA})))
+            f.SendNodes.Add(("读取RTC时间", Answered({&HAE, 8, &H5C, 2, 1, 0, 0, &HEA}, {&HAE, 14, 0, 2, 1, 0, &H26, &H12, &H16, &H10, &H20, &H30, 3, &HEA})))
+            f.SendNodes.Add(("读取软件版本号", Answered({&HAE, 8, &H5B, 2, 3, 0, 0, &HEA}, {&HAE, 18, 0, 2, 3, &H12, 3, &H12, 2, 1, 0, &H12, 2, 2, &HAB, &HCD, &HEA})))
             f.IsStopTest = True
             Assert.Equal("测试被停止！", f.StoreTestDataInTheDatabase())
             Assert.Equal(1, Ui.Run(Function() f.Grid_table.Rows))
