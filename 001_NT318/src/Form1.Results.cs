@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.IO;
 using System.Net;
-using Newtonsoft.Json;
 using System.Text;
 using System.Data;
 using System.Data.Common;
@@ -406,8 +405,6 @@ namespace NT318校时工具
                     break;
                 }
             }
-            string json = JsonConvert.SerializeObject(dic);
-
             // The grid row is written before storage, so it appears even if both inserts fail.
             WriteToTable(dic);
 
@@ -614,7 +611,6 @@ namespace NT318校时工具
             }
             else
             {
-                int eroorcount = 0;
                 Grid_table.AddItem("", true);
                 string colname = string.Empty;
 
@@ -625,11 +621,6 @@ namespace NT318校时工具
                     colname = Grid_table.Cell(0, i).Text;
                     if (dic.ContainsKey(colname))
                         Grid_table.Cell(Grid_table.Rows - 1, i).Text = dic[colname];
-                    else
-                    {
-                        eroorcount++;
-                        continue;
-                    }
                 }
                 // 测试结果 is always set at the start of the record, so this lookup does not throw. A
                 // pass colours the row green, anything else red.
@@ -654,10 +645,9 @@ namespace NT318校时工具
         private string CombineFourBytesToLong(byte b1, byte b2, byte b3, byte b4)
         {
             long timestamp = checked(b1 * 256 * 256 * 256 + b2 * 256 * 256 + b3 * 256 + b4);
-            string result = "{0}";
             DateTime dateTime = DateAndTime.DateSerial(1970, 1, 1);
             dateTime = dateTime.AddSeconds(timestamp);
-            return String.Format(result, dateTime.ToString("yyyy-MM-dd HH:mm:ss"));
+            return dateTime.ToString("yyyy-MM-dd HH:mm:ss");
         }
         /// <summary>
         /// b1 is the low byte. The result stays within 0..65535, so checked never trips.

@@ -39,7 +39,7 @@ namespace NT318校时工具
               // The checksum is computed over all 8 bytes while byte 2 is still 0, and is then
               // written into byte 2. Any frame change must come before this line.
               bytes[2] = GetSumCheckMod(bytes, 8);
-              if (Operators.ConditionalCompareObjectEqual(SendPortData(bytes, 8), true, false))
+              if (SendPortData(bytes, 8))
               {
                  // The caption shows the action the next click will perform. While reporting is
                  // on, the button offers to turn it off.
@@ -162,7 +162,7 @@ namespace NT318校时工具
           byte[] bytes = new byte[21];
                 // Val reads an empty or non-numeric TextBox10 as 0. BitConverter
                 // gives little-endian bytes on Windows, so byteArray[0] is the low byte.
-                byte[] byteArray =  BitConverter.GetBytes(Conversions.ToInteger(Conversion.Val(this.TextBox10.Text))); ;
+                byte[] byteArray =  BitConverter.GetBytes(Conversions.ToInteger(Conversion.Val(this.TextBox10.Text)));
 
              bytes[0] = 0xAE;//包头
              bytes[1] = 0x08;//包长度
@@ -194,7 +194,7 @@ namespace NT318校时工具
                 this.g_Auto_Log_Query_Enable = true;
                 
                 // This resets the starting log number; TextBox9 holds the last one.
-                this.TextBox10.Text =Conversions.ToString(0);
+                this.TextBox10.Text ="0";
                 this.Button6.ForeColor = System.Drawing.Color.Red;
                 this.Button6.Text = "停止查询";
                 
@@ -279,8 +279,8 @@ namespace NT318校时工具
             tgrid.DefaultFont = new Font("Tahoma", 8F);
             tgrid.ExtendLastCol = true;
 
-            tgrid.BackColor1 = Color.FromArgb(Convert.ToInt32(Convert.ToByte(231)), Convert.ToInt32(Convert.ToByte(235)), Convert.ToInt32(Convert.ToByte(247)));
-            tgrid.GridColor = Color.FromArgb(Convert.ToInt32(Convert.ToByte(148)), Convert.ToInt32(Convert.ToByte(190)), Convert.ToInt32(Convert.ToByte(231)));
+            tgrid.BackColor1 = Color.FromArgb(231, 235, 247);
+            tgrid.GridColor = Color.FromArgb(148, 190, 231);
 
             tgrid.Cell(0, 1).Text = " 序号 ";
             tgrid.Cell(0, 2).Text = "             时间            ";
@@ -303,8 +303,6 @@ namespace NT318校时工具
 
             tgrid.AutoRedraw = true;
             tgrid.Refresh();
-
-            tgrid = null;
         }
 
         //data_list 数据集合、show_grid 展示的数据表格
@@ -316,7 +314,6 @@ namespace NT318校时工具
                 show_grid.AddItem(" ", true);
             // This is the index of the newest item, the only one written here.
             int i = data_list.Count - 1;
-            String Grid_ADD_LOG_Data = string.Format("List Count:{0} Rows:{1}", i, show_grid.Rows);
             show_grid.Cell(data_list.Count, 1).Text = Conversions.ToString(data_list[i].sn);
             show_grid.Cell(data_list.Count, 2).Text = Conversions.ToString(data_list[i].time);
             show_grid.Cell(data_list.Count, 3).Text = data_list[i].parsing;
@@ -330,7 +327,6 @@ namespace NT318校时工具
                 show_grid.AddItem(" ", true);
 
             int i = row - 1;
-            String Grid_ADD_LOG_Data = string.Format("List Count:{0} Rows:{1}", i, show_grid.Rows);
             show_grid.Cell(row, 1).Text = Conversions.ToString(data_list[i].sn);
             show_grid.Cell(row, 2).Text = Conversions.ToString(data_list[i].time);
             show_grid.Cell(row, 3).Text = data_list[i].parsing;
@@ -408,16 +404,16 @@ namespace NT318校时工具
             // The command set must be written to the Tag before SaveFile, or the saved file would
             // hold the old set.
             this.ProcessTable.Cell(0, 0).Tag = Newtonsoft.Json.JsonConvert.SerializeObject(this.CommandSetDic);
-            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic"))))
-                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic")));
-            this.ProcessTable.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx")));
+            if (!Directory.Exists(this.ToolFolder + @"\CommandSetDic"))
+                Directory.CreateDirectory(this.ToolFolder + @"\CommandSetDic");
+            this.ProcessTable.SaveFile(this.ToolFolder + @"\CommandSetDic.flx");
 
-            if (!Directory.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\Log"))))
-                Directory.CreateDirectory(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\Log")));
+            if (!Directory.Exists(this.ToolFolder + @"\Log"))
+                Directory.CreateDirectory(this.ToolFolder + @"\Log");
 
             // Each save writes a new log file named by the current time to the second, for example
             // 20240101120000.flx.
-            this.Grid_table.SaveFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, string.Format(@"\Log\{0}.flx", DateAndTime.Now.ToString("yyyyMMddHHmmss")))));
+            this.Grid_table.SaveFile(this.ToolFolder + string.Format(@"\Log\{0}.flx", DateAndTime.Now.ToString("yyyyMMddHHmmss")));
         }
 
         public void InitLoadProcessTable(bool isFile = true)
@@ -425,9 +421,9 @@ namespace NT318校时工具
             // A saved table replaces the default layout completely, and the method returns without
             // building the columns.
             if (isFile)
-                if (File.Exists(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx"))))
+                if (File.Exists(this.ToolFolder + @"\CommandSetDic.flx"))
                 {
-                    this.ProcessTable.OpenFile(Conversions.ToString(Operators.ConcatenateObject(this.ToolFolder, @"\CommandSetDic.flx")));
+                    this.ProcessTable.OpenFile(this.ToolFolder + @"\CommandSetDic.flx");
                     return;
                 }
 
@@ -487,7 +483,6 @@ namespace NT318校时工具
                 i = i + 1;
             }
             while (i <= 49);
-            g = null;
         }
 
         private void ToolStripButton1_Click(object sender, EventArgs e) //添加命令别名
@@ -754,7 +749,7 @@ namespace NT318校时工具
 
                         // Byte 13 is the UUID length, and the UUID bytes follow from byte 14. For
                         // example, with length 3, bytes 14-16 are joined as hex with no spaces.
-                        for (int t = 1; t <= (int)data1[13]; t++)
+                        for (int t = 1; t <= data1[13]; t++)
                                hex_mcuUuid += string.Format("{0} ", Hex2(data1[13 + t]));
                                hex_mcuUuid = hex_mcuUuid.Replace(" ", "");
                           
@@ -838,7 +833,7 @@ namespace NT318校时工具
                         strerr = SendPortData1(keyValuePair.Item1, keyValuePair.Item2);
                         AppendTipText(string.Format("Com-TX:【{0}】", keyValuePair.Item1), Color.Green);
                         AppendTipText("(" + DateAndTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "):", Color.Black);
-                        AppendTipText(Conversions.ToString(Operators.ConcatenateObject(ByteToString(keyValuePair.Item2.SendData), "\r\n")), Color.Green);
+                        AppendTipText(ByteToString(keyValuePair.Item2.SendData) + "\r\n", Color.Green);
                         if (string.IsNullOrEmpty(strerr))
                         {
                             strerr = string.Format("节点:{0} :发送成功！", keyValuePair.Item1);
@@ -859,7 +854,7 @@ namespace NT318校时工具
                             strerr = SendPortData1(keyValuePair.Item1, keyValuePair.Item2);
                             AppendTipText("Com-TX:", Color.Green);
                             AppendTipText("(" + DateAndTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "):", Color.Black);
-                            AppendTipText(Conversions.ToString(Operators.ConcatenateObject(ByteToString(keyValuePair.Item2.SendData), "\r\n")), Color.Green);
+                            AppendTipText(ByteToString(keyValuePair.Item2.SendData) + "\r\n", Color.Green);
                             if (string.IsNullOrEmpty(strerr))
                             {
                                 strerr = string.Format("节点:{0} :重发[{1}] 送成功！", keyValuePair.Item1, keyValuePair.Item2.SendCount);
@@ -932,8 +927,7 @@ namespace NT318校时工具
             }
             catch (Exception ex)
             {
-                String Messages = "网络API调用错误，请联系管理员。";
-                Interaction.MsgBox(Messages);
+                Interaction.MsgBox("网络API调用错误，请联系管理员。");
                 return null;
             }
 
@@ -956,8 +950,7 @@ namespace NT318校时工具
             }
             catch (Exception ex)
             {
-                String Messages = "Json数据转换错误，请联系管理员。详情 ：Json data to AllocationAPI  error";
-                Interaction.MsgBox(Messages);
+                Interaction.MsgBox("Json数据转换错误，请联系管理员。详情 ：Json data to AllocationAPI  error");
                 return null;
             }
         }

@@ -18,7 +18,7 @@ Partial Public Class Form1
         Else
             periodic_reporting_switch = 1
         End If
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8 ' Key
         data(2) = 0 'cs
         data(3) = 1 ' len
@@ -44,7 +44,7 @@ Partial Public Class Form1
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
         Dim data = New Byte(20) {}
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8
         data(2) = 0
         data(3) = 2
@@ -60,7 +60,7 @@ Partial Public Class Form1
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Dim data = New Byte(20) {}
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8
         data(2) = 0
         data(3) = 2
@@ -76,7 +76,7 @@ Partial Public Class Form1
 
     Private Sub CheckBox3_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox3.CheckedChanged
         Dim data = New Byte(20) {}
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8 ' Key
         data(2) = 0 'cs
         data(3) = 1 ' len
@@ -94,7 +94,7 @@ Partial Public Class Form1
 
     Private Sub CheckBox4_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox4.CheckedChanged
         Dim data = New Byte(20) {}
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8 ' Key
         data(2) = 0 'cs
         data(3) = 1 ' len
@@ -112,7 +112,7 @@ Partial Public Class Form1
 
     Private Sub Button7_Click(sender As Object, e As EventArgs) Handles Button7.Click
         Dim data = New Byte(20) {}
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8
         data(2) = 0
         data(3) = 1
@@ -127,7 +127,7 @@ Partial Public Class Form1
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
         Dim data = New Byte(20) {}
         Dim arr = BitConverter.GetBytes(CInt(Val(TextBox10.Text)))
-        data(0) = Convert.ToByte("AE", 16)
+        data(0) = &HAE
         data(1) = 8 ' Key
         data(2) = 0 'cs
         data(3) = 3 ' len

@@ -605,7 +605,7 @@ Partial Public Class Form1
 
         ' Seconds are counted from 08:00 on 1970-01-01, so a picker time taken as UTC+8 wall clock
         ' becomes Unix seconds. The Double is rounded into an Integer.
-        val = (CDate(DateTimeP_RelDate.Value) - datu).TotalSeconds
+        val = (DateTimeP_RelDate.Value - datu).TotalSeconds
         Console.WriteLine("DateTimeP_RelDate UTC时间: " & val)
         values = BitConverter.GetBytes(val)
 

@@ -412,7 +412,6 @@ Partial Public Class Form1
             Me.Invoke(d, New Object() {dic})
         Else
             Grid_table.AddItem("", True)
-            Dim _index As Integer = 0
             Dim _titlestr As String = String.Empty
 
             ' Values are matched to columns by the header text in row 0. Column 0 is skipped, and
@@ -422,8 +421,6 @@ Partial Public Class Form1
                 _titlestr = Grid_table.Cell(0, j).Text
                 If dic.ContainsKey(_titlestr) Then
                     Grid_table.Cell(Grid_table.Rows - 1, j).Text = dic(_titlestr)
-                Else
-                    _index += 1
                 End If
             Next
 

@@ -355,30 +355,7 @@ Partial Public Class Form1
 
                     If databuff(3) = &HF0 Then
 
-                        Dim tempVal As Integer = 0
-
                         Call Show_Device_Work_State(databuff(4))
-
-                        tempVal = databuff(5)
-                        tempVal <<= 8
-
-                        tempVal += databuff(6)
-
-                        tempVal = databuff(7)
-                        tempVal <<= 8
-
-                        tempVal += databuff(8)
-
-                        tempVal = databuff(9)
-                        tempVal <<= 8
-
-                        tempVal += databuff(10)
-                        tempVal <<= 8
-
-                        tempVal += databuff(11)
-                        tempVal <<= 8
-
-                        tempVal += databuff(12)
 
                     Else
 
@@ -414,7 +391,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub SendNodesParsing(databuff As Byte())
 
-        Dim nextDeaultNode, previousNode As SendNode
+        Dim previousNode As SendNode
         Dim value1, value2 As String
         ' Each node gets its own copy of the frame, because the next read overwrites _recvBuffer.
         Dim buffinfo As Byte() = New Byte(databuff.Length - 1) {}
@@ -576,7 +553,7 @@ Partial Public Class Form1
                             RichTextBox1.Clear()
                         End If
 
-                        Call AppendTextAndSetStyle($"{recordString}", col)
+                        Call AppendTextAndSetStyle(recordString, col)
                         RichTextBox1.ScrollToCaret()
                     End Sub))
         Else
@@ -585,7 +562,7 @@ Partial Public Class Form1
                 RichTextBox1.Clear()
             End If
 
-            Call AppendTextAndSetStyle($"{recordString}", col)
+            Call AppendTextAndSetStyle(recordString, col)
             RichTextBox1.ScrollToCaret()
         End If
     End Sub
@@ -832,7 +809,7 @@ Partial Public Class Form1
     ''' example, 01 02 03 sums to 6 and gives 0xF9. An empty packet gives 0xFF.
     ''' </summary>
     Public Function GetSumCheckMod(ByVal dataPacket As Byte()) As Byte
-        Dim _sum, _checksum As Integer
+        Dim _sum As Integer
 
         For i As Integer = 0 To dataPacket.Length - 1
 
@@ -840,9 +817,8 @@ Partial Public Class Form1
             _sum = _sum And &HFF
         Next
 
-        _checksum = &HFF - _sum
 
-        Return _checksum
+        Return &HFF - _sum
     End Function
 
     ''' <summary>
@@ -850,7 +826,7 @@ Partial Public Class Form1
     ''' length.
     ''' </summary>
     Public Function GetSumCheckMod(ByVal dataPacket As Byte(), ByVal dataLen As Integer) As Byte
-        Dim _sum, _checksum As Integer
+        Dim _sum As Integer
 
         For i As Integer = 0 To dataLen - 1
 
@@ -858,9 +834,8 @@ Partial Public Class Form1
             _sum = _sum And &HFF
         Next
 
-        _checksum = &HFF - _sum
 
-        Return _checksum
+        Return &HFF - _sum
     End Function
     Public Sub Show_Device_ReadRtc(ByVal buff As Byte())
 
@@ -874,7 +849,7 @@ Partial Public Class Form1
             ' Each byte is read as BCD through its hex digits. For example, 0x24 becomes "24",
             ' which gives year 2024, and 0x12 gives month 12. A byte with a digit A..F, such as
             ' 0x1A, makes CInt throw.
-            DateTimePicker1.Value = New DateTime(CInt(String.Format("20{0}", Hex(buff(6)))), CInt(String.Format("{0}", Hex(buff(7)))), CInt(String.Format("{0}", Hex(buff(8)))), CInt(String.Format("{0}", Hex(buff(9)))), CInt(String.Format("{0}", Hex(buff(10)))), CInt(String.Format("{0}", Hex(buff(11)))))
+            DateTimePicker1.Value = New DateTime(CInt(String.Format("20{0}", Hex(buff(6)))), CInt(Hex(buff(7))), CInt(Hex(buff(8))), CInt(Hex(buff(9))), CInt(Hex(buff(10))), CInt(Hex(buff(11))))
         End If
     End Sub
 
@@ -886,9 +861,8 @@ Partial Public Class Form1
         utcDateTime = utcDateTime.AddSeconds(timestamp)
 
         ' 将UTC时间转换为本地时间
-        Dim localDateTime As DateTime = utcDateTime.ToLocalTime()
 
-        Return localDateTime
+        Return utcDateTime.ToLocalTime()
     End Function
 
 End Class
