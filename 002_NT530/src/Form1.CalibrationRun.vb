@@ -345,11 +345,11 @@ Partial Public Class Form1
         With Grid_table
             .NewFile()
             .Rows = 1
-            .Cols = 50
+            .Cols = TableEnum.MAX
             .DisplayRowNumber = True
             .ExtendLastCol = True
 
-            For i = 0 To 49
+            For i = 0 To TableEnum.MAX - 1
                 If i = 0 Then
                     .Column(0).Width = 50
                 End If
@@ -511,7 +511,7 @@ Partial Public Class Form1
             End If
             '处理本节点内容
 
-            While entry.SendNode.RecvStatus = 0
+            While entry.SendNode.RecvStatus = SendNode.RecvStatusEnum.None
                 If Not IsRunningTest Then
                     Exit For
                 End If
@@ -528,11 +528,11 @@ Partial Public Class Form1
                     Dim versionEntry As (Alias_ As String, SendNode As SendNode)
                     For ii = SendNodes.Count - 1 To 0 Step -1
                         versionEntry = SendNodes(ii)
-                        If versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = 1 Then
+                        If versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = SendNode.RecvStatusEnum.Recv Then
                             Exit For
                         End If
                     Next
-                    If Not IsNothing(versionEntry) AndAlso versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = 1 Then
+                    If Not IsNothing(versionEntry) AndAlso versionEntry.Alias_.Equals("读取软件版本号") AndAlso versionEntry.SendNode.RecvStatus = SendNode.RecvStatusEnum.Recv Then
                         Dim buffer = versionEntry.SendNode.RecvDataList(0)
                         Dim MachineType = CombineTwoBytesToDecimal(buffer(7), buffer(8))
                         Dim BrandId = CombineTwoBytesToDecimal(buffer(9), buffer(10))
@@ -555,7 +555,7 @@ Partial Public Class Form1
                         Exit While
                     End If
                 End If
-                If entry.SendNode.SendStatus = 0 Then
+                If entry.SendNode.SendStatus = SendNode.SendStatusEnum.None Then
                     Result = SendPortData1(entry.Alias_, entry.SendNode)
                     AppendTipText("Com-TX:", Color.Green)
                     AppendTipText("(" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "):", Color.Black)

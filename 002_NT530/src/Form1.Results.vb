@@ -71,7 +71,7 @@ Partial Public Class Form1
                 ' Only nodes whose request byte 3 is 2 carry data to parse; other completed nodes
                 ' add nothing. The reply must echo request bytes 3 and 4, or the row is failed.
                 If 2 = item.Item2.SendData(3) Then
-                    If item.Item2.RecvStatus = 1 Then
+                    If item.Item2.RecvStatus = SendNode.RecvStatusEnum.Recv Then
                         Dim bytes = item.Item2.RecvDataList(0)
                         Dim typeX = bytes(3)
                         Dim [type] = bytes(4)
@@ -258,7 +258,7 @@ Partial Public Class Form1
                 db.Open()
                 ' Every dictionary key is used as a column name, so each key added above must
                 ' exist as a column in calibrationtest.
-                Dim sqlins = db.CmdHelper.Insert($"calibrationtest", RowData_Dic)
+                Dim sqlins = db.CmdHelper.Insert(SqliteTableName, RowData_Dic)
                 Dim cc = db.ExecuteNonQuery(sqlins)
                 If cc = 0 Then
                     Result = "Sqlite入库失败！"
@@ -276,7 +276,7 @@ Partial Public Class Form1
                 db.Open()
 
 
-                Dim sql = db.CmdHelper.Insert($"{"calibrationtest"}", RowData_Dic)
+                Dim sql = db.CmdHelper.Insert(SqliteTableName, RowData_Dic)
 
                 Dim rowsAffected = db.ExecuteNonQuery(sql)
                 If rowsAffected = 0 Then
@@ -583,14 +583,14 @@ Partial Public Class Form1
         ' The search runs from the end so the most recent successful key fetch is used.
         For i As Integer = SendNodes.Count - 1 To 0 Step -1
             keyNode = SendNodes.Item(i)
-            If keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = 1 Then
+            If keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = SendNode.RecvStatusEnum.Recv Then
                 Exit For
             End If
         Next
 
         ' The condition is checked again because the loop can finish without a match, leaving
         ' keyNode on the last node visited.
-        If Not IsNothing(keyNode) AndAlso keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = 1 Then
+        If Not IsNothing(keyNode) AndAlso keyNode.Item1.Equals("获取服务器key") AndAlso keyNode.Item2.RecvStatus = SendNode.RecvStatusEnum.Recv Then
             Dim resModel As Program = keyNode.Item2.ApiReply
             DataPackage.AddRange(IntTo4BytesLE(resModel.Response.ClientId))
             DataPackage.AddRange(StringToBytes(resModel.Response.SecretKey))

@@ -52,18 +52,18 @@ Partial Public Class Form1
             ToolStripTextBox1.Text = My.Settings.SInTime
         End If
 
-        If Not Directory.Exists("C:\NT2406_Tool") Then
-            Directory.CreateDirectory("C:\NT2406_Tool")
+        If Not Directory.Exists(ToolFolder) Then
+            Directory.CreateDirectory(ToolFolder)
         End If
 
         If File.Exists($"{Application.StartupPath}\CommandSetDic.flx") Then
 
             ' The file is copied only when the target is missing, so a copy already in
             ' C:\NT2406_Tool is never overwritten.
-            If File.Exists($"C:\NT2406_Tool\CommandSetDic.flx") Then
+            If File.Exists($"{ToolFolder}\CommandSetDic.flx") Then
 
             Else
-                File.Copy($"{Application.StartupPath}\CommandSetDic.flx", $"C:\NT2406_Tool\CommandSetDic.flx", True)
+                File.Copy($"{Application.StartupPath}\CommandSetDic.flx", $"{ToolFolder}\CommandSetDic.flx", True)
             End If
         Else
             ' Without the command file in the program folder, the form closes.
@@ -400,7 +400,7 @@ Partial Public Class Form1
 
             Dim stateinfo = SendNodes.Item(i).Item2
 
-            If stateinfo.SendStatus = 1 AndAlso stateinfo.RecvStatus = 0 Then
+            If stateinfo.SendStatus = SendNode.SendStatusEnum.Send AndAlso stateinfo.RecvStatus = SendNode.RecvStatusEnum.None Then
 
                 ' A query reply (class 2) must match both the command class (byte 3) and the
                 ' sub-command (byte 4) of the sent frame. Other classes match on byte 3 only.
@@ -423,7 +423,7 @@ Partial Public Class Form1
                             ' nodes. That earlier node must be an answered 01 08 command.
                             If i = SendNodes.Count - 2 Then
                                 previousNode = SendNodes.Item(i - 1).Item2
-                                If previousNode.SendStatus = 1 AndAlso previousNode.RecvStatus = 1 Then
+                                If previousNode.SendStatus = SendNode.SendStatusEnum.Send AndAlso previousNode.RecvStatus = SendNode.RecvStatusEnum.Recv Then
                                     If previousNode.SendData(3) = 1 AndAlso previousNode.SendData(4) = 8 Then
 
                                         ' The payload bytes 5..8 that were sent are compared with

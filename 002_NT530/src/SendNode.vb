@@ -47,8 +47,8 @@ Public Class SendNode
         SendData = Mysenddata
         SendInterval = 0
         SendTimeout = 1000
-        RecvStatus = 0
-        SendStatus = 0
+        RecvStatus = RecvStatusEnum.None
+        SendStatus = SendStatusEnum.None
 
         RecvDataList = New List(Of Byte())()
     End Sub
@@ -60,8 +60,8 @@ Public Class SendNode
         SendData = Mysenddata
         SendInterval = 0
         SendTimeout = 1000
-        RecvStatus = 0
-        SendStatus = 0
+        RecvStatus = RecvStatusEnum.None
+        SendStatus = SendStatusEnum.None
     End Sub
 
     Public Sub AddRecvData(ByVal RecvData As Byte())
@@ -77,16 +77,16 @@ Public Class SendNode
     ''' 1 s apart. At SendCount 3 both statuses become 2, and from then on it returns False.
     ''' </summary>
     Public Function NeedResend() As Boolean
-        If SendStatus = 1 AndAlso RecvStatus = 1 Then Return False
-        If SendStatus = 2 Then Return False
+        If SendStatus = SendStatusEnum.Send AndAlso RecvStatus = RecvStatusEnum.Recv Then Return False
+        If SendStatus = SendStatusEnum.Timeout Then Return False
 
-        If SendStatus = 1 Then
+        If SendStatus = SendStatusEnum.Send Then
             If SendCount < 3 Then
                 If SendTime.AddMilliseconds(SendTimeout) < Now Then Return True
                 Return False
             Else
-                RecvStatus = 2
-                SendStatus = 2
+                RecvStatus = RecvStatusEnum.Timeout
+                SendStatus = SendStatusEnum.Timeout
                 Return False
             End If
         Else
@@ -96,7 +96,7 @@ Public Class SendNode
     End Function
 
     Public Sub ResendRefresh()
-        SendStatus = 1
+        SendStatus = SendStatusEnum.Send
         SendCount = SendCount + 1
         SendTime = Now
     End Sub
@@ -105,7 +105,7 @@ Public Class SendNode
     ''' Call this for the first send, since it resets the retry count to 0.
     ''' </summary>
     Public Sub SendRefresh()
-        SendStatus = 1
+        SendStatus = SendStatusEnum.Send
         SendTime = Now
         SendCount = 0
     End Sub
@@ -115,7 +115,7 @@ Public Class SendNode
     ''' </summary>
     Public Sub RecvRefresh(ByVal RecvData As Byte())
         AddRecvData(RecvData)
-        RecvStatus = 1
+        RecvStatus = RecvStatusEnum.Recv
     End Sub
 
 End Class
