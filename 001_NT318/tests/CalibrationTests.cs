@@ -12,7 +12,7 @@ using Xunit;
 namespace NT318.Tests
 {
     /// <summary>
-    /// B7/B8: the one-key calibration (开始校时) against the device stand-in with NT318's reply
+    /// The one-key calibration (开始校时) against the device stand-in with NT318's reply
     /// layouts, the rules that store and check its replies, and the state saved on closing.
     /// </summary>
     public class CalibrationTests
@@ -80,7 +80,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B7_Run_OfTheCheckedRows_EndsInAGreenRowInGridSqliteAndMariaDb()
+        public void Run_OfTheCheckedRows_EndsInAGreenRowInGridSqliteAndMariaDb()
         {
             var uuid = Guid.NewGuid().ToString("N").Substring(0, 24).ToUpper();
             string[] run = { "读取软件版本号", "开启上报", "获取服务器key", "读取设备key", "设置设备key", "读取设备key", "设置RTC时间", "延时", "读取实时值", "关闭上报", "读取参数", "读取RTC时间" };
@@ -325,7 +325,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B8_Close_SavesTheTablesUnderItsOwnFolder_AndTheNextStartRestoresThem()
+        public void Close_SavesTheTablesUnderItsOwnFolder_AndTheNextStartRestoresThem()
         {
             Form1 f = Ui.StartForm(), g = null;
             try

@@ -4,11 +4,11 @@ using Xunit;
 
 namespace NT318.Tests
 {
-    /// <summary>B5 and B6: the command set and the process table, edited as a user edits them.</summary>
+    /// <summary>The command set and the process table, edited as a user edits them.</summary>
     public class CommandSetTests
     {
         [Fact]
-        public void B5_CommandSet_MarksNonHexText_AndAddsAnAlias()
+        public void CommandSet_MarksNonHexText_AndAddsAnAlias()
         {
             var f = Ui.StartForm();
             try
@@ -39,7 +39,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B6_ProcessTable_RowsAddedInsertedDeletedAndReset_AnAliasFillsItsCommand()
+        public void ProcessTable_RowsAddedInsertedDeletedAndReset_AnAliasFillsItsCommand()
         {
             var f = Ui.StartForm();
             try

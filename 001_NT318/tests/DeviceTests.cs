@@ -9,7 +9,7 @@ using Xunit;
 
 namespace NT318.Tests
 {
-    /// <summary>B2-B4: the port, the device commands and the log records, with the device stand-in.</summary>
+    /// <summary>The port, the device commands and the log records, with the device stand-in.</summary>
     public class DeviceTests
     {
         private static string Txt(Form1 f) => Ui.Run(() => f.RichTextBox1.Text);
@@ -45,7 +45,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B2_PortListed_OpenedAt8E1AndChosenBaud_Closed()
+        public void PortListed_OpenedAt8E1AndChosenBaud_Closed()
         {
             WithDevice((f, d) =>
             {
@@ -70,7 +70,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B3_EachCommandIsSentAndItsReplyLogged()
+        public void EachCommandIsSentAndItsReplyLogged()
         {
             WithDevice((f, d) =>
             {
@@ -96,7 +96,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B4_RecordsFillGrid1OneByOne_AndTheWalkReadsThemAllAndStops()
+        public void RecordsFillGrid1OneByOne_AndTheWalkReadsThemAllAndStops()
         {
             WithDevice((f, d) =>
             {

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace NT318.Tests
 {
-    /// <summary>B1: what Form1_Load leaves on screen and on disk.</summary>
+    /// <summary>What Form1_Load leaves on screen and on disk.</summary>
     public class StartTests
     {
         public static DataTable SqliteTable(string sql)
@@ -19,7 +19,7 @@ namespace NT318.Tests
         }
 
         [Fact]
-        public void B1_Start_FormatsTheGridsLoadsTheTablesAndCreatesTheSqliteTable()
+        public void Start_FormatsTheGridsLoadsTheTablesAndCreatesTheSqliteTable()
         {
             var f = Ui.StartForm();
             try

@@ -526,7 +526,7 @@ Partial Public Class Form1
             node.SetSendData(send_hex)
 
             SerialPort.Write(node.SendData, 0, node.SendData.Length)
-            'Step1 延时等待时间和次数重置
+            '延时等待时间和次数重置
             node.ResendRefresh()
 
         Catch ex As Exception

@@ -2,8 +2,9 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' A14/A15: the one-key calibration (开始校时) against the device stand-in, the branches that fail
-''' its result, and the state saved on closing. A12/A13 only as far as the run needs them.
+''' The one-key calibration (开始校时) against the device stand-in, the branches that fail
+''' its result, and the state saved on closing. The command set and the process table only as
+''' far as the run needs them.
 ''' </summary>
 Public Class CalibrationTests
     ''' <summary>Seconds of the production time the user command 01 08 writes, 设备生产时间 2024-05-01 00:00:00.</summary>

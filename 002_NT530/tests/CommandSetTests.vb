@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>A12 and A13: the command set and the process table, edited as a user edits them.</summary>
+''' <summary>The command set and the process table, edited as a user edits them.</summary>
 Public Class CommandSetTests
 
     ''' <summary>Opens the process table's pane, as the advanced view does.</summary>

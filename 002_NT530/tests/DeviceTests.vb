@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
-''' <summary>A2-A10: the device jobs through Form1 with the device stand-in, then the frame rules under them.</summary>
+''' <summary>The device jobs through Form1 with the device stand-in, then the frame rules under them.</summary>
 Public Class DeviceTests
     Private Const Tx = "Com-TX:.*: AE "
 
@@ -35,7 +35,7 @@ Public Class DeviceTests
         End Using
     End Sub
 
-    ''' <summary>Reads the device clock with Button3 into DateTimePicker1 (A4).</summary>
+    ''' <summary>Reads the device clock with Button3 into DateTimePicker1.</summary>
     Private Shared Function ReadRtc(f As Form1) As Date
         Ui.Run(Sub() f.DateTimePicker1.Value = New Date(2001, 1, 1))
         Assert.True(PressAndWait(f, f.Button3, "读取RTC时间成功"))
@@ -44,7 +44,7 @@ Public Class DeviceTests
     End Function
 
     <Fact>
-    Public Sub A2_PortListed_OpenedAt8E1AndChosenBaud_Closed()
+    Public Sub PortListed_OpenedAt8E1AndChosenBaud_Closed()
         WithDevice("", Sub(f, d)
             Dim onDropDown = GetType(ComboBox).GetMethod("OnDropDown", BindingFlags.Instance Or BindingFlags.NonPublic)
             Ui.Run(Sub()
@@ -65,7 +65,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A3_ReportOn_StatusFillsLabels_ReportOff_FramesStop()
+    Public Sub ReportOn_StatusFillsLabels_ReportOff_FramesStop()
         WithDevice("--offset 600", Sub(f, d)
             Assert.True(PressAndWait(f, f.Button2, "设置成功"))
             Assert.Matches(Tx & "08 .. 01 04 01 00 EA", Txt(f))
@@ -88,7 +88,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A4_ReadRtc_SetsPickerToDeviceClock()
+    Public Sub ReadRtc_SetsPickerToDeviceClock()
         WithDevice("--offset 600", Sub(f, d)
             Dim read = ReadRtc(f)
             Assert.Matches(Tx & "08 .. 02 01 00 00 EA", Txt(f))
@@ -98,7 +98,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A5_SetRtc_FromPcClockOrPicker()
+    Public Sub SetRtc_FromPcClockOrPicker()
         WithDevice("--offset 600", Sub(f, d)
             ' CheckBox2 (PC clock) is the default: the device, 600 s ahead, is set to the PC time.
             Assert.True(Ui.Run(Function() f.CheckBox2.Checked And Not f.CheckBox1.Checked))
@@ -130,7 +130,7 @@ Public Class DeviceTests
     End Function
 
     <Fact>
-    Public Sub A6A7_WrittenSettingsReadBack()
+    Public Sub WrittenSettingsReadBack()
         WithDevice("", Sub(f, d)
             Assert.Equal({"4095", "4999"}, {TypePastCap(f, f.TextBox20, "4096"), TypePastCap(f, f.TextBox3, "5000")})
             ' Text that is not a number becomes 0, as empty text does.
@@ -167,7 +167,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A8_Switches_Confirmed_DebugTextLogged()
+    Public Sub Switches_Confirmed_DebugTextLogged()
         WithDevice("", Sub(f, d)
             Assert.True(DoAndWait(f, Sub() f.CheckBox3.Checked = True, "设置成功"))
             Assert.Matches(Tx & "08 .. 01 06 FF 00 EA", Txt(f))
@@ -183,7 +183,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A9_LogCount_WalkIntoGrid1_SlotRedrawn_Stop()
+    Public Sub LogCount_WalkIntoGrid1_SlotRedrawn_Stop()
         WithDevice("", Sub(f, d)
             Ui.Press(f.But_QueryLogInfo)
             Assert.True(Ui.WaitFor(Function() f.TextBox9.Text <> "", 5))
@@ -228,7 +228,7 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub A10_TxRxLines_ClearedAt256AndByButton24()
+    Public Sub TxRxLines_ClearedAt256AndByButton24()
         WithDevice("", Sub(f, d)
             Ui.Run(Sub() f.RichTextBox1.Text = String.Concat(Enumerable.Repeat("old" & vbLf, 300)))
             Ui.Press(f.Button3)

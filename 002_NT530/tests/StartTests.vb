@@ -1,4 +1,4 @@
-''' <summary>A1: what Form1_Load leaves on screen and on disk.</summary>
+''' <summary>What Form1_Load leaves on screen and on disk.</summary>
 Public Class StartTests
 
     Public Shared Function SqliteTable(sql As String) As DataTable
