@@ -725,32 +725,32 @@ namespace NT318校时工具
                         keyValuePair.Item2.AddRecvData(new byte[1]);
                         keyValuePair.Item2.ResendRefresh();
                         AppendTipText(string.Format("Com-TX:( {0:HH:mm:ss:fff}):获取服务器key", Microsoft.VisualBasic.DateAndTime.Now) + "\r\n", Color.Green);
-                        (string, SendNode) s1 = default;
+                        (string, SendNode) versionEntry = default;
                         
                         // This scans backward for the latest "读取软件版本号" node that has received a
-                        // reply. If none matches, s1 ends as the first node and the check below
-                        // rejects it.
+                        // reply. If none matches, versionEntry ends as the first node and the check
+                        // below rejects it.
                         for (int p = SendNodes.Count - 1; p >= 0; p -= 1) 
                         {
-                           s1 = SendNodes[p];
-                           if (s1.Item1.Equals("读取软件版本号") && (s1.Item2.RecvStatus == 1))
+                           versionEntry = SendNodes[p];
+                           if (versionEntry.Item1.Equals("读取软件版本号") && (versionEntry.Item2.RecvStatus == 1))
                            {
                                 break;
                            }
                         }
-                        if (s1.Item1 != null && s1.Item1.Equals("读取软件版本号") && s1.Item2.RecvStatus == 1)
+                        if (versionEntry.Item1 != null && versionEntry.Item1.Equals("读取软件版本号") && versionEntry.Item2.RecvStatus == 1)
                         { 
-                         byte[] data1 = s1.Item2.RecvDataList[0];
+                         byte[] versionReply = versionEntry.Item2.RecvDataList[0];
                           // Bytes 7-8 of the version reply give the machine type and bytes 9-10
                           // give the brand. Both are combined by CombineTwoBytesToDecimal.
-                          int  machineType = CombineTwoBytesToDecimal(data1[7], data1[8]);
-                          int brandId = CombineTwoBytesToDecimal(data1[9], data1[10]);
+                          int  machineType = CombineTwoBytesToDecimal(versionReply[7], versionReply[8]);
+                          int brandId = CombineTwoBytesToDecimal(versionReply[9], versionReply[10]);
                           string hex_mcuUuid = "";
 
                         // Byte 13 is the UUID length, and the UUID bytes follow from byte 14. For
                         // example, with length 3, bytes 14-16 are joined as hex with no spaces.
-                        for (int t = 1; t <= data1[13]; t++)
-                               hex_mcuUuid += string.Format("{0} ", Hex2(data1[13 + t]));
+                        for (int t = 1; t <= versionReply[13]; t++)
+                               hex_mcuUuid += string.Format("{0} ", Hex2(versionReply[13 + t]));
                                hex_mcuUuid = hex_mcuUuid.Replace(" ", "");
                           
                         Program program = API_AllocationBarCode(hex_mcuUuid, machineType, brandId);
@@ -773,47 +773,47 @@ namespace NT318校时工具
                     else if (keyValuePair.Item1.Equals("设置设备key"))
                     {
                         
-                         (string, SendNode) s2 = default;   
-                         (string, SendNode) d3 = default;   
+                         (string, SendNode) keyFetchEntry = default;   
+                         (string, SendNode) keyReadEntry = default;   
                         // Both lookups scan backward once, and each keeps the latest matching
                         // node. This node completes only when both a fetched server key and a read
                         // device key exist.
                         for (int p = SendNodes.Count - 1; p >= 0; p -= 1)
                         {
-                         if (s2.Item1 == null )  
+                         if (keyFetchEntry.Item1 == null )  
                            {
-                              s2 = SendNodes[p];
-                              if (s2.Item1.Equals("获取服务器key") && (s2.Item2.RecvStatus == 1))
+                              keyFetchEntry = SendNodes[p];
+                              if (keyFetchEntry.Item1.Equals("获取服务器key") && (keyFetchEntry.Item2.RecvStatus == 1))
                                   continue;
                               else
-                                 s2 = default((string, SendNode));
+                                 keyFetchEntry = default((string, SendNode));
                            }
                                      
-                        if (d3.Item1 == null)
+                        if (keyReadEntry.Item1 == null)
                         {
-                            d3 = SendNodes[p];
-                            if (d3.Item1.Equals("读取设备key") && (d3.Item2.RecvStatus == 1))
+                            keyReadEntry = SendNodes[p];
+                            if (keyReadEntry.Item1.Equals("读取设备key") && (keyReadEntry.Item2.RecvStatus == 1))
                                 continue;
                             else
-                                d3 = default((string, SendNode));
+                                keyReadEntry = default((string, SendNode));
                         }
                         }
-                        if (s2.Item2 != null && d3.Item2 != null )
+                        if (keyFetchEntry.Item2 != null && keyReadEntry.Item2 != null )
                         {
                             int deviceClientId;
                             string deviceKey;
-                            byte[] data4 = d3.Item2.RecvDataList[0];
-                            byte[] field = Slice<byte>(data4, 5, 4);
+                            byte[] keyReply = keyReadEntry.Item2.RecvDataList[0];
+                            byte[] field = Slice<byte>(keyReply, 5, 4);
                             // Bytes 5-8 of the device reply are read as a little-endian 4-byte
                             // client id.
                             deviceClientId = BytesLE4ToInt(field);
                             // The key runs from byte 9 up to just before the tail. Its
                             // length is the frame length byte minus 10. For example, length 26
                             // gives 16 bytes.
-                            field = Slice<byte>(data4, 9, data4[1]-10);
+                            field = Slice<byte>(keyReply, 9, keyReply[1]-10);
                             deviceKey = BytesToString(field).Trim();
 
-                         Program program = (Program)s2.Item2.ApiReply;
+                         Program program = (Program)keyFetchEntry.Item2.ApiReply;
 
                         // The node completes only if the device's key and client id equal the
                         // server's values. Otherwise it falls through and its frame is sent again.
