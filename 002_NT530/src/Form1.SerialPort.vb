@@ -553,7 +553,7 @@ Partial Public Class Form1
                             RichTextBox1.Clear()
                         End If
 
-                        Call AppendTextAndSetStyle(recordString, col)
+                        Call AppendTextAndSetStyle($"{recordString}", col)
                         RichTextBox1.ScrollToCaret()
                     End Sub))
         Else
@@ -562,7 +562,7 @@ Partial Public Class Form1
                 RichTextBox1.Clear()
             End If
 
-            Call AppendTextAndSetStyle(recordString, col)
+            Call AppendTextAndSetStyle($"{recordString}", col)
             RichTextBox1.ScrollToCaret()
         End If
     End Sub
