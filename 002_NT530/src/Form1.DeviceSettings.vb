@@ -8,7 +8,7 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub Show_Device_SetInfo(buff As Byte())
         If Me.InvokeRequired Then
-            Dim d = New RefreBuff_Show(AddressOf Show_Device_SetInfo)
+            Dim d = New RefreshBuff_Show(AddressOf Show_Device_SetInfo)
             Me.Invoke(d, New Object() {buff})
         Else
             Dim val As Integer
@@ -236,7 +236,7 @@ Partial Public Class Form1
 
     Public Sub Device_Log_Data_Parsing(buff As Byte())
         If Me.InvokeRequired Then
-            Dim d = New RefreBuff_Show(AddressOf Device_Log_Data_Parsing)
+            Dim d = New RefreshBuff_Show(AddressOf Device_Log_Data_Parsing)
             Me.Invoke(d, New Object() {buff})
         Else
             ' A record is accepted only with marker 0x1A in byte 0, 14 in byte 2, and a check over

@@ -841,7 +841,7 @@ Partial Public Class Form1
 
         If InvokeRequired Then
 
-            Dim d As RefreBuff_Show = New RefreBuff_Show(AddressOf Show_Device_ReadRtc)
+            Dim d As RefreshBuff_Show = New RefreshBuff_Show(AddressOf Show_Device_ReadRtc)
 
             Me.Invoke(d, New Object() {buff})
         Else

@@ -2,8 +2,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Keeps each part of one timestamp as a separate integer field; the millisecond field is named
-    ''' millisecond.
+    ''' Keeps each part of one timestamp as a separate integer field.
     ''' </summary>
     Public Class LOG_DATE
         Public year As Integer '年
@@ -125,7 +124,7 @@ Partial Public Class Form1
     Public Delegate Sub delegateToolStripButton3()
     Public Delegate Sub delegateRefreshCaptureText(ByVal Textcolor As System.Drawing.Color, ByVal Textstr As String)
 
-    Public Delegate Sub RefreBuff_Show(ByVal buff As Byte())
+    Public Delegate Sub RefreshBuff_Show(ByVal buff As Byte())
     Public Delegate Sub RefreshState_Show(ByVal state As Byte)
     Public Delegate Sub RefreshVal_Show(ByVal state As Integer)
 
